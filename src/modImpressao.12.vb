@@ -252,11 +252,4 @@ Partial Public Module modImpressao
         End If
     End Sub
 
-    ' Prepara um valor para uso dentro de um literal de texto SQL
-    Private Function EscaparTextoSQL(ByVal valor As String) As String
-        ' Backslashes are doubled because MySQL reads them as escapes inside string literals by
-        ' default. Quotes are doubled so the value stays inside the literal: O'Brien\x becomes
-        ' O''Brien\\x. Only fit for values placed between single quotes.
-        Return Replace(Replace(valor, "\", "\\"), "'", "''")
-    End Function
 End Module

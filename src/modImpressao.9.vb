@@ -149,7 +149,7 @@ Partial Public Module modImpressao
                         ' date prints as 01/01/1900.
                         RptVerso.SetParameterValue("pDataSubscricao", Format(dDataCadastro, "dd/MM/yyyy"))
                         RptPrincipal.SetDataSource(rs)
-                        RptProposta.SetDataSource(rs.DataSource)
+                        RptProposta.SetDataSource(rs)
 
                         With frm
                             frm = New Apoio.UI.frmRelatorio
