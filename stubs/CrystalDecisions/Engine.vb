@@ -102,7 +102,8 @@ Namespace CrystalDecisions.CrystalReports.Engine
                 Dim rst = CType(dataSet, ADODB.Recordset)
                 dados = New DataTable
                 For i = 0 To rst.Fields.Count - 1
-                    dados.Columns.Add(rst.Fields(i).Name, GetType(Object))
+                    ' A name that the query gives twice gets a column of its own; the caption keeps the name.
+                    dados.Columns.Add(If(dados.Columns.Contains(rst.Fields(i).Name), CStr(i), rst.Fields(i).Name), GetType(Object)).Caption = rst.Fields(i).Name
                 Next
                 rst.MoveFirst()
                 While Not rst.EOF
@@ -129,7 +130,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Next
             If dados IsNot Nothing Then
                 For Each linha As DataRow In dados.Rows
-                    texto.AppendLine(String.Join(" | ", dados.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName & " = " & If(TypeOf linha(c) Is Byte(), "[imagem]", Convert.ToString(linha(c))))))
+                    texto.AppendLine(String.Join(" | ", dados.Columns.Cast(Of DataColumn).Select(Function(c) c.Caption & " = " & If(TypeOf linha(c) Is Byte(), "[imagem]", Convert.ToString(linha(c))))))
                 Next
             End If
             For Each subrelatorio In Subreports
