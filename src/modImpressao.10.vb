@@ -197,15 +197,15 @@ Partial Public Module modImpressao
             + "FROM consumidor WHERE associado = 1 " _
             + If(matricula = "", "", " and matricula = " & TextoSQL(matricula))
 
-        If classMySQL.Consultar(sSQL, rs, True, True) Then
+        If classMySQL.Consultar(sSQL, rs, True, True) AndAlso (matricula = "" OrElse rs.RecordCount > 0) Then
             Try
                 cryRpt.Load(My.Application.Info.DirectoryPath & "\rel\relFichaSocio.rpt")
             Catch ex As Exception
                 MsgBox("Não foi possível localizar o arquivo .RPT!", MsgBoxStyle.Critical)
                 Exit Sub
             End Try
-            ' When no member matches, a blank form is still printed. An empty table is supplied
-            ' whose column names and types mirror the query aliases, and it has to stay in step
+            ' With no matricula and no member at all, a blank form is still printed. An empty table
+            ' is supplied whose column names and types mirror the query aliases, and it has to stay in step
             ' with the report fields.
             If rs.RecordCount > 0 Then
                 cryRpt.SetDataSource(rs)
@@ -242,8 +242,8 @@ Partial Public Module modImpressao
             frmRel.Text = "Ficha de Sócio"
 
         Else
-            ' This message appears only when the query itself fails. An empty result takes the
-            ' blank-form path above.
+            ' This message appears when the query fails, or when the given matricula matches no
+            ' associate.
             MessageBox.Show("Matricula não encontrada ou desassociada!", "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End If
     End Sub

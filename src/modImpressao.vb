@@ -85,7 +85,7 @@ Partial Public Module modImpressao
                 ' Carrega relatório.
                 '.................................................
                 Try
-                    report.Load(My.Application.Info.DirectoryPath & "\Rel\repEspelhoMovto.rpt")
+                    report.Load(My.Application.Info.DirectoryPath & "\rel\repEspelhoMovto.rpt")
                 Catch ex As Exception
                     MsgBox("Não foi possível localizar o arquivo `repEspelhoMovto.rpt`!", MsgBoxStyle.Critical)
                     frmOrigem.Enabled = True
@@ -204,11 +204,11 @@ Partial Public Module modImpressao
 
                 ' Consulta ID do consumidor
                 '........................................................
-                iIdConsumidor = GetValorCampoTabela("id_consumidor", pTabelaUc, "id=" & pIdUcNovaLigacao, "", True, "")
+                iIdConsumidor = GetValorCampoTabela("id_consumidor", strBD_MelreLia & ".`" & pTabelaUc & "`", "id=" & pIdUcNovaLigacao, "", True, "")
 
                 ' Consulta ZLC
                 '........................................................
-                sZLC = GetValorCampoTabela("zlc", pTabelaUc, "id=" & pIdUcNovaLigacao, "", True, "")
+                sZLC = GetValorCampoTabela("zlc", strBD_MelreLia & ".`" & pTabelaUc & "`", "id=" & pIdUcNovaLigacao, "", True, "")
 
                 ' Atribui fonte de dados.
                 report.SetDataSource(rst)
