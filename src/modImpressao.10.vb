@@ -13,7 +13,7 @@ Partial Public Module modImpressao
 
 
         sSQL = "SELECT nome,id AS id_uc,zlc,endereco,bairro,cidade,id_classe AS classe,descricao_classe,rota,sequencia,telefone as telefone1, celular as telefone2, fax as telefone3,"
-        sSQL += "`numero_medidor` FROM uc WHERE id=" & TextoSQL(id_uc)
+        sSQL += "`numero_medidor` FROM uc WHERE id=" & LiteralSql(id_uc)
 
         If classMySQL.Consultar(sSQL, rs, True, True) Then
             If rs.RecordCount > 0 Then
@@ -102,7 +102,7 @@ Partial Public Module modImpressao
                 "        `consumidor`.`data_nascimento`, " & vbNewLine &
                 "        MAX(IF(`nf`.`flgst` NOT IN ('P'), '** Associado com Restrições **', IF(`nf`.`flgst` IN ('P') AND `nf`.`datapag` > '" & Format(pDtAnoMesLimiteVencto, "yyyy-MM-dd") & "','** Associado com Restrições **', ''))) AS restricao" & vbNewLine &
                 " FROM `consumidor` " & vbNewLine &
-                " LEFT JOIN `" & database & "`.`nf` ON `consumidor`.`consreg_fatwin` = `nf`.`cons_id` AND `nf`.`anomes_fat` <= " & TextoSQL(anomesfat) & " AND `nf`.`flgst` <> 'C'" & vbNewLine &
+                " LEFT JOIN `" & database & "`.`nf` ON `consumidor`.`consreg_fatwin` = `nf`.`cons_id` AND `nf`.`anomes_fat` <= " & LiteralSql(anomesfat) & " AND `nf`.`flgst` <> 'C'" & vbNewLine &
                 " WHERE `consumidor`.`associado` = 1" & vbNewLine &
                 " GROUP BY `consumidor`.`matricula`" & vbNewLine
         ' HAVING runs after the aggregation, so this keeps only members whose combined restriction
@@ -195,7 +195,7 @@ Partial Public Module modImpressao
             + "telefone As fone,data_nascimento,estado_civil,sexo,descricao_nacionalidade As nacionalidade,profissao," _
             + "nome_pai,nome_mae,data_associacao As proposto_e_aceito " _
             + "FROM consumidor WHERE associado = 1 " _
-            + If(matricula = "", "", " and matricula = " & TextoSQL(matricula))
+            + If(matricula = "", "", " and matricula = " & LiteralSql(matricula))
 
         If classMySQL.Consultar(sSQL, rs, True, True) Then
             Try
@@ -295,15 +295,5 @@ Partial Public Module modImpressao
         End If
 
     End Sub
-
-    ''' <summary>
-    ''' Quotes a value as a MySQL string literal. Nothing becomes '', backslashes are doubled
-    ''' because MySQL treats them as escapes, and single quotes are doubled. For example, O'Neil\x
-    ''' becomes 'O''Neil\\x'.
-    ''' </summary>
-    Private Function TextoSQL(ByVal valor As String) As String
-        If valor Is Nothing Then valor = ""
-        Return "'" & valor.Replace("\", "\\").Replace("'", "''") & "'"
-    End Function
 
 End Module
