@@ -102,7 +102,8 @@ Namespace CrystalDecisions.CrystalReports.Engine
                 Dim rst = CType(dataSet, ADODB.Recordset)
                 dados = New DataTable
                 For i = 0 To rst.Fields.Count - 1
-                    dados.Columns.Add(rst.Fields(i).Name, GetType(Object))
+                    ' A repeated name gets the suffix 1, as a data adapter names it.
+                    dados.Columns.Add(If(dados.Columns.Contains(rst.Fields(i).Name), rst.Fields(i).Name & "1", rst.Fields(i).Name), GetType(Object))
                 Next
                 rst.MoveFirst()
                 While Not rst.EOF
