@@ -180,7 +180,7 @@ Public Class VistoriaPerturbacaoTest
         Assert.Equal("80.00", Modulos.classPrincipal.GetValorCampoTabela("valor", "os", "id = 900 AND id_sub = 1").ToString())
         Sql("DELETE FROM comunicacao WHERE protocolo = 901")
         Assert.Equal("Sem registros para imprimir!", Unico(Sub() ImprimeComunicacaoTensaoFornecimento(Pai(), "901", "1", "17", 21)))
-        Assert.Equal("-", Modulos.classPrincipal.GetValorCampoTabela("valor", "os", "id = 901 AND id_sub = 1", "", False, "-").ToString())
+        Assert.Equal("-", Modulos.classPrincipal.GetValorCampoTabela("valor", "os", "id = 901 AND id_sub = 1", , , "-").ToString())
     End Sub
 
     <Fact>
