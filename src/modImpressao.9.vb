@@ -99,7 +99,7 @@ Partial Public Module modImpressao
             sComando = "SELECT `matricula`, `nome`, `data_nascimento`, `estado_civil`, `profissao`, `descricao_nacionalidade`, `cpf_cnpj`, `endereco`, `numero`, `complemento`, `bairro`, `municipio`, `uf`, `cep`, `data_cadastro` "
         Else
             ' rg_ie takes rg when tipo is 'F' and ie otherwise.
-            sComando = "SELECT `nome`, `data_nascimento`, `estado_civil`, `profissao`, `descricao_nacionalidade`, `endereco`, `numero`, `bairro`, `municipio`, `uf`, 0 AS `numero_cotas`, 0.0 AS `valor_total_cotas`, `data_cadastro`, `cpf_cnpj`, IF(`tipo` = 'F', `rg`, `ie`) AS `rg_ie` "
+            sComando = "SELECT `matricula`, `nome`, `data_nascimento`, `estado_civil`, `profissao`, `descricao_nacionalidade`, `endereco`, `numero`, `bairro`, `municipio`, `uf`, 0 AS `numero_cotas`, 0.0 AS `valor_total_cotas`, `data_cadastro`, `cpf_cnpj`, IF(`tipo` = 'F', `rg`, `ie`) AS `rg_ie` "
         End If
 
         ' pIdConsumidor is matched against the id of whichever table is chosen here.
@@ -370,7 +370,7 @@ Partial Public Module modImpressao
                 Rpt.SetParameterValue("pMatricula", sMatricula)
 
                 With New Apoio.UI.frmRelatorio
-                    .Text = "Contrato de Parcelamento de Dívidas"
+                    .Text = "30.12.01 - Transferência de Titularidade"
                     .cryRpt = Rpt
                     .fecharTelaOrigem = True
                     .Show(pFormOrigem)
