@@ -30,6 +30,7 @@ Namespace UI
             If fecharTelaOrigem AndAlso Owner IsNot Nothing Then
                 Dim origem = Owner
                 Owner = Nothing
+                RecreateHandle()
                 origem.Close()
             End If
         End Sub

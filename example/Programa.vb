@@ -9,7 +9,10 @@ Module Programa
         Modulos.classPrincipal.usuario.nome = "Usuário do exemplo"
         Dim principal As New Form With {.Text = "Relatorio.UI - exemplo", .Size = New Drawing.Size(400, 200)}
         AddHandler principal.Shown, Sub() Abrir(principal, args)
-        Application.Run(principal)
+        ' Runs until the last window closes: a routine may close the main window (its pFormOrigem) once its viewer opens.
+        AddHandler Application.Idle, Sub() If Application.OpenForms.Count = 0 Then Application.ExitThread()
+        principal.Show()
+        Application.Run()
     End Sub
 
     Private Sub Abrir(ByVal principal As Form, ByVal args() As String)
