@@ -78,9 +78,10 @@ Public Class classPrincipal
     ''' </summary>
     Public Shared Function GetValorCampoTabela(ByVal campo As String, ByVal tabela As String, Optional ByVal condicao As String = "", Optional ByVal padrao As Object = Nothing, Optional ByVal exibirErro As Boolean = False, Optional ByVal padraoNulo As Object = Nothing) As Object
         Dim rst As New ADODB.Recordset
+        Dim vazio = If(padrao, padraoNulo)
         Dim sql = "SELECT " & campo & " FROM " & tabela & If(condicao = "", "", " WHERE " & condicao) & " LIMIT 1"
-        If Not classMySQL.Consultar(sql, rst, exibirErro) OrElse rst.RecordCount = 0 Then Return If(padrao, padraoNulo)
-        Return ValidarCampo(rst.Fields(0), If(padrao, padraoNulo))
+        If Not classMySQL.Consultar(sql, rst, exibirErro) OrElse rst.RecordCount = 0 Then Return vazio
+        Return ValidarCampo(rst.Fields(0), vazio)
     End Function
 
     ''' <summary>The value of chave in the config table, else padrao.</summary>
