@@ -74,14 +74,13 @@ Public Class classPrincipal
 
     ''' <summary>
     ''' The field of the first row of tabela that meets condicao; padrao (or, without it,
-    ''' padraoNulo) when there is no row or the field is NULL.
+    ''' padraoNulo) when there is no row, padraoNulo (or, without it, padrao) when the field is NULL.
     ''' </summary>
     Public Shared Function GetValorCampoTabela(ByVal campo As String, ByVal tabela As String, Optional ByVal condicao As String = "", Optional ByVal padrao As Object = Nothing, Optional ByVal exibirErro As Boolean = False, Optional ByVal padraoNulo As Object = Nothing) As Object
         Dim rst As New ADODB.Recordset
-        Dim vazio = If(padrao, padraoNulo)
         Dim sql = "SELECT " & campo & " FROM " & tabela & If(condicao = "", "", " WHERE " & condicao) & " LIMIT 1"
-        If Not classMySQL.Consultar(sql, rst, exibirErro) OrElse rst.RecordCount = 0 Then Return vazio
-        Return ValidarCampo(rst.Fields(0), vazio)
+        If Not classMySQL.Consultar(sql, rst, exibirErro) OrElse rst.RecordCount = 0 Then Return If(padrao, padraoNulo)
+        Return ValidarCampo(rst.Fields(0), If(padraoNulo, padrao))
     End Function
 
     ''' <summary>The value of chave in the config table, else padrao.</summary>

@@ -238,6 +238,9 @@ CREATE TABLE `uc` (
   PRIMARY KEY (`id`)
 );
 
+-- New-connection unit: the contract can be pointed at it in place of uc (pTabelaUc).
+CREATE TABLE `uc_nova_ligacao` LIKE `uc`;
+
 CREATE TABLE `consumidor` (
   `id`        INT NOT NULL AUTO_INCREMENT,
   `matricula` INT NULL,

@@ -197,15 +197,15 @@ Partial Public Module modImpressao
             + "FROM consumidor WHERE associado = 1 " _
             + If(matricula = "", "", " and matricula = " & LiteralSql(matricula))
 
-        If classMySQL.Consultar(sSQL, rs, True, True) AndAlso (matricula = "" OrElse rs.RecordCount > 0) Then
+        If classMySQL.Consultar(sSQL, rs, True, True) Then
             Try
                 cryRpt.Load(My.Application.Info.DirectoryPath & "\rel\relFichaSocio.rpt")
             Catch ex As Exception
                 MsgBox("Não foi possível localizar o arquivo .RPT!", MsgBoxStyle.Critical)
                 Exit Sub
             End Try
-            ' With no matricula and no member at all, a blank form is still printed. An empty table
-            ' is supplied whose column names and types mirror the query aliases, and it has to stay in step
+            ' When no member matches, a blank form is still printed. An empty table is supplied
+            ' whose column names and types mirror the query aliases, and it has to stay in step
             ' with the report fields.
             If rs.RecordCount > 0 Then
                 cryRpt.SetDataSource(rs)
@@ -242,8 +242,8 @@ Partial Public Module modImpressao
             frmRel.Text = "Ficha de Sócio"
 
         Else
-            ' This message appears when the query fails, or when the given matricula matches no
-            ' associate.
+            ' This message appears only when the query itself fails. An empty result takes the
+            ' blank-form path above.
             MessageBox.Show("Matricula não encontrada ou desassociada!", "", MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
         End If
     End Sub

@@ -159,7 +159,7 @@ Public Class CadastroTest
     End Sub
 
     <Fact>
-    Public Sub FichaSocioDeTodosDeUmEMatriculaDesconhecida()
+    Public Sub FichaSocioDeTodosDeUmEEmBrancoParaMatriculaDesconhecida()
         Socios()
         Dim texto = Unico(Sub() ImprimirFichaSocio(Pai()))
         Assert.Contains("matricula = 10 | nome = Zeca Moura | cpf = 111.111.111-11 | rg = 1010 | endereco = Rua A, 1 | bairro = Centro | cidade = Vale Verde | estado = RS | cep = 95000-000 | fone = 3333-0010", texto)
@@ -170,13 +170,13 @@ Public Class CadastroTest
         texto = Unico(Sub() ImprimirFichaSocio(Pai(), False, "11"))
         Assert.Contains("matricula = 11 | nome = Ana Lopes", texto)
         Assert.DoesNotContain("Zeca", texto)
-        Assert.Equal("Matricula não encontrada ou desassociada!", Unico(Sub() ImprimirFichaSocio(Pai(), False, "13")))
-        Assert.Equal("Matricula não encontrada ou desassociada!", Unico(Sub() ImprimirFichaSocio(Pai(), False, "99")))
-        ' No associate at all: the blank form.
-        Sql("UPDATE consumidor SET associado = 0")
-        texto = Unico(Sub() ImprimirFichaSocio(Pai()))
-        Assert.StartsWith("Relatório relFichaSocio.rpt" & vbLf & vbLf & "[Sub-relatório] Relatório cab_retrato.rpt", texto)
-        Assert.DoesNotContain("matricula =", texto)
+        ' Not an associate, or no such matricula: the blank form with its header.
+        For Each matricula In {"13", "99"}
+            texto = Unico(Sub() ImprimirFichaSocio(Pai(), False, matricula))
+            Assert.StartsWith("Relatório relFichaSocio.rpt" & vbLf & vbLf & "[Sub-relatório] Relatório cab_retrato.rpt", texto)
+            Assert.Contains("pTitulo = Ficha de Associado | psubTitulo = Livro:  |", texto)
+            Assert.DoesNotContain("matricula =", texto)
+        Next
     End Sub
 
     <Fact>

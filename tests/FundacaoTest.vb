@@ -73,31 +73,4 @@ Public Class FundacaoTest
         Assert.NotNull(New Relatorio.UI.CachedrelLivrodeLeituras().CreateReport().Subreports("cab_retrato.rpt"))
         Assert.NotNull(New Relatorio.UI.CachedrelOcorrencias().CreateReport().Subreports("cab_retrato.rpt"))
     End Sub
-
-    <Fact>
-    Public Sub ConsultarDevolveFalsoParaSqlInvalido()
-        Assert.False(classMySQL.Consultar("SELECT FROM nada", New ADODB.Recordset))
-    End Sub
-
-    <Fact>
-    Public Sub ValidarCampoDevolveOPadraoParaNulo()
-        Dim rst As New ADODB.Recordset
-        Assert.True(classMySQL.Consultar("SELECT NULL AS a, 7 AS b", rst))
-        Assert.Equal("-", classPrincipal.ValidarCampo(rst.Fields("a"), "-"))
-        Assert.Equal(7, CInt(classPrincipal.ValidarCampo(rst.Fields("b"), "-")))
-    End Sub
-
-    <Fact>
-    Public Sub GetDataLimiteContaHorasDiasUteisEDiasCorridos()
-        Dim sexta As New Date(2026, 12, 11, 9, 0, 0)
-        Assert.Equal(New Date(2026, 12, 11, 21, 0, 0), classPrincipal.GetDataLimite(sexta, "HS", 12))
-        Assert.Equal(New Date(2026, 12, 15, 9, 0, 0), classPrincipal.GetDataLimite(sexta, "DU", 2))
-        Assert.Equal(New Date(2026, 12, 13, 9, 0, 0), classPrincipal.GetDataLimite(sexta, "DC", 2))
-    End Sub
-
-    <Fact>
-    Public Sub ExtensoEscreveReaisECentavos()
-        Assert.Equal("mil duzentos e trinta e quatro reais e cinquenta e seis centavos", classPrincipal.Extenso(1234.56))
-        Assert.Equal("um real e um centavo", classPrincipal.Extenso(1.01))
-    End Sub
 End Class

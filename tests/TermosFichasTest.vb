@@ -140,6 +140,9 @@ Public Class TermosFichasTest
         Assert.Contains("zlc = 12-345 | de = Velho Dono | para = Novo Dono | motivo = Venda do imóvel | numero_medidor = MD-990 | endereco = Rua A, 10, Centro", texto)
         Assert.Contains("pTitulo = 30.12.01 - Transferência de Titularidade | psubTitulo = Protocolo: 600 |", texto)
         Assert.Equal("Sem registros para imprimir!", Unico(Sub() ImprimirAutorizacaoTransferencia(345, 601, Pai())))
+        ' A consumer without matricula prints it blank.
+        Sql("UPDATE consumidor SET matricula = NULL")
+        Assert.Contains("pMatricula = " & vbLf, Janela(Sub() ImprimirAutorizacaoTransferencia(345, 600, Pai())))
     End Sub
 
     <Fact>
