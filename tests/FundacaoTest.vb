@@ -1,5 +1,4 @@
 Imports CrystalDecisions.CrystalReports.Engine
-Imports Modulos
 
 Public Class FundacaoTest
     Private Shared Sub Rotas()
