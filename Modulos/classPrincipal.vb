@@ -75,11 +75,12 @@ Public Class classPrincipal
     ''' <summary>
     ''' The field of the first row of tabela that meets condicao; padrao (or, without it,
     ''' padraoNulo) when there is no row, padraoNulo (or, without it, padrao) when the field is NULL.
+    ''' The values of parametros are bound to @p0, @p1, ... in condicao.
     ''' </summary>
-    Public Shared Function GetValorCampoTabela(ByVal campo As String, ByVal tabela As String, Optional ByVal condicao As String = "", Optional ByVal padrao As Object = Nothing, Optional ByVal exibirErro As Boolean = False, Optional ByVal padraoNulo As Object = Nothing) As Object
+    Public Shared Function GetValorCampoTabela(ByVal campo As String, ByVal tabela As String, Optional ByVal condicao As String = "", Optional ByVal padrao As Object = Nothing, Optional ByVal exibirErro As Boolean = False, Optional ByVal padraoNulo As Object = Nothing, Optional ByVal parametros() As Object = Nothing) As Object
         Dim rst As New ADODB.Recordset
         Dim sql = "SELECT " & campo & " FROM " & tabela & If(condicao = "", "", " WHERE " & condicao) & " LIMIT 1"
-        If Not classMySQL.Consultar(sql, rst, exibirErro) OrElse rst.RecordCount = 0 Then Return If(padrao, padraoNulo)
+        If Not If(parametros Is Nothing, classMySQL.Consultar(sql, rst, exibirErro), classMySQL.ConsultarParametros(sql, rst, parametros)) OrElse rst.RecordCount = 0 Then Return If(padrao, padraoNulo)
         Return ValidarCampo(rst.Fields(0), If(padraoNulo, padrao))
     End Function
 

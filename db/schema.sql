@@ -413,8 +413,8 @@ CREATE TABLE `os` (
   `id_sub`                INT NOT NULL,
   `id_sub_parent`         INT NULL,
   `id_uc`                 INT NOT NULL DEFAULT 0,
-  `id_consumidor`         INT NOT NULL DEFAULT 0,
-  `id_reclamante`         INT NOT NULL DEFAULT 0,
+  `id_consumidor`         INT NULL,               -- NULL on an order for a complainant
+  `id_reclamante`         INT NULL,               -- NULL on an order for a consumer
   `id_usuario`            INT NOT NULL DEFAULT 0,
   `id_class_comercial`    VARCHAR(20) NOT NULL DEFAULT '',
   `descr_class_comercial` VARCHAR(255) NULL,

@@ -42,12 +42,15 @@ Public Class frmRelOcorrencia
 
                 Dim frmRel As New Apoio.UI.frmRelatorio
                 frmRel.cryRpt = rptDoc
+                AddHandler frmRel.FormClosed, Sub() rptDoc.Dispose()
                 frmRel.Show(Me)
             Else
                 MsgBox("Sem registros para imprimir!", MsgBoxStyle.Exclamation)
+                rptDoc.Dispose()
             End If
         Else
             MsgBox("Sem registros para imprimir!", MsgBoxStyle.Exclamation)
+            rptDoc.Dispose()
         End If
 
         Me.Enabled = True
@@ -79,6 +82,7 @@ Public Class frmRelOcorrencia
                 cmbRotaFim.Items.Add(Rst.Fields("id").Value)
                 Rst.MoveNext()
             End While
+            Rst.Close()
             ' Checking one list is enough because both get the same items.
             If cmbRotaInicio.Items.Count > 0 Then
                 cmbRotaInicio.SelectedIndex = 0

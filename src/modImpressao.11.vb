@@ -59,9 +59,9 @@ Partial Public Module modImpressao
                 classCom = ValidarCampo(.Fields("id_class_comercial"), "")
                 usuario = ValidarCampo(.Fields("id_usuario"), "")
                 sequencia_os = ValidarCampo(.Fields("sequencia_os"), "")
-                id_cliente = ValidarCampo(.Fields("id_consumidor"), "")
-                id_uc = ValidarCampo(.Fields("id_uc"), "")
-                id_reclamante = ValidarCampo(.Fields("id_reclamante"), "")
+                id_cliente = ValidarCampo(.Fields("id_consumidor"), 0)
+                id_uc = ValidarCampo(.Fields("id_uc"), 0)
+                id_reclamante = ValidarCampo(.Fields("id_reclamante"), 0)
                 solicitante = ValidarCampo(.Fields("solicitante"), "")
                 tipo_fase = ValidarCampo(.Fields("tipo_fase"), "")
                 ' A NULL date cannot go through CDate, so os.data must be set for the order being
@@ -308,7 +308,7 @@ Partial Public Module modImpressao
 
                     sSql &= " descricao_fabricante   = '" & TextoSql(ValidarCampo(.Fields("descricao_fabricante"), "")) & "', "
                     sSql &= " modelo                 = '" & TextoSql(ValidarCampo(.Fields("modelo"), "")) & "', "
-                    sSql &= " ultima_leitura_kwh     = '" & TextoSql(ValidarCampo(.Fields("ultima_leitura_kwh"), "")) & "', "
+                    sSql &= " ultima_leitura_kwh     = '" & TextoSql(SetDoubleMySql(ValidarCampo(.Fields("ultima_leitura_kwh"), ""))) & "', "
                     sSql &= " numero_digitos         = '" & TextoSql(ValidarCampo(.Fields("numero_digitos"), "")) & "', "
                     sSql &= " const_kwh              = '" & TextoSql(SetDoubleMySql(ValidarCampo(.Fields("const_kwh"), ""))) & "', "
                     sSql &= " descricao_tensao       = '" & TextoSql(ValidarCampo(.Fields("descricao_tensao"), "")) & "', "
@@ -403,6 +403,7 @@ Partial Public Module modImpressao
                                 ' This prints one copy, without collation. Start and end page 0
                                 ' mean all pages.
                                 cryRpt.PrintToPrinter(1, False, 0, 0)
+                                cryRpt.Dispose()
                             Else
                                 ' The preview opens owned by pFormOrigem. It gets the report and
                                 ' whether to close the origin form.

@@ -19,7 +19,7 @@ Partial Public Module modImpressao
         Dim strSQL As String = ""
         ' Recordset que receberá os dados do relatório
         Dim rst As New Recordset
-        Dim dominio As String = CStr(GetConfig("email.Endereco", "", "", "")).Split("@")(1)
+        Dim dominio As String = (CStr(GetConfig("email.Endereco", "", "", "")) & "@").Split("@")(1)
 
         ' Informações da Mensagem
         Dim msg_Titulo As String = "Aviso!!!"
@@ -65,6 +65,8 @@ Partial Public Module modImpressao
                     ' after it is closed.
                     frmCon.ShowDialog(pFormOrigem)
                     frmCon.BringToFront()
+                    frmCon.Dispose()
+                    cryRelTermoAdesaoRecebimentoDocumentoMeioEletronico.Dispose()
                 Catch ex As Exception
                     Dim msg_Erro As String = "Não foi possível localizar o arquivo ""RelTermoAdesaoRecebimentoDocumentoMeioEletronico.rpt""!"
                     MessageBox.Show(pFormOrigem, msg_Erro, msg_Titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -73,6 +75,7 @@ Partial Public Module modImpressao
                 Dim msg_Erro As String = "Sem registros para imprimir!"
                 MessageBox.Show(pFormOrigem, msg_Erro, msg_Titulo, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
+            rst.Close()
         Else
             Dim msg_Erro As String = "Sem registros para imprimir!"
             MessageBox.Show(pFormOrigem, msg_Erro, msg_Titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -119,10 +122,9 @@ Partial Public Module modImpressao
         strSQL &= " `con`.`nome` AS con_nome,"
         strSQL &= " `con`.`cpf_cnpj` AS con_cpf,"
         strSQL &= " `con`.`rg` AS con_rg,"
-        ' Gives "street, number" or "street, number - complement". A NULL complemento does not
-        ' equal '', so it takes the second branch, and CONCAT with a NULL makes the whole address
-        ' NULL.
-        strSQL &= " If (`con`.`complemento` = '', CONVERT( CONCAT(`con`.`endereco`, ', ', `con`.`numero`) USING UTF8), CONVERT( CONCAT(`con`.`endereco`, ', ', `con`.`numero`, ' - ', `con`.`complemento`) USING UTF8)) AS con_logradouro,"
+        ' Gives "street, number" or "street, number - complement". A NULL complemento counts as
+        ' empty.
+        strSQL &= " If (COALESCE(`con`.`complemento`, '') = '', CONVERT( CONCAT(`con`.`endereco`, ', ', `con`.`numero`) USING UTF8), CONVERT( CONCAT(`con`.`endereco`, ', ', `con`.`numero`, ' - ', `con`.`complemento`) USING UTF8)) AS con_logradouro,"
 
         strSQL &= " `con`.`cep` AS con_cep,"
         ' Company values come from the database but are still escaped, since a quote in the name
@@ -193,7 +195,7 @@ Partial Public Module modImpressao
         strSQL &= " descricao_classe AS uc_descrclasse,"
         strSQL &= " numero_medidor AS uc_medidor,"
         strSQL &= " numero_caixa AS uc_numcaixa,"
-        strSQL &= " IF(`uc`.`complemento` = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_endereco, "
+        strSQL &= " IF(COALESCE(`uc`.`complemento`, '') = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_endereco, "
         strSQL &= " tipo_fase AS uc_tipofase,"
         strSQL &= " situacao AS uc_situaçao,"
         strSQL &= " data_corte AS uc_datacorte"
@@ -220,7 +222,7 @@ Partial Public Module modImpressao
 
                     If (Not String.IsNullOrEmpty(dataInicial) And Not String.IsNullOrEmpty(dataFinal)) Then
                         ' yyyy-mm-dd becomes dd/mm/yyyy for the subtitle. A value with fewer than
-                        ' two "-" throws here, and the Catch reports it as a missing file.
+                        ' two "-" throws here, and the Catch shows why.
                         Dim vetorData = dataInicial.Split("-")
                         dataInicial = vetorData(2) & "/" & vetorData(1) & "/" & vetorData(0)
                         vetorData = dataFinal.Split("-")
@@ -239,7 +241,7 @@ Partial Public Module modImpressao
                     frmCon.ShowDialog(pFormOrigem)
                     frmCon.BringToFront()
                 Catch ex As Exception
-                    Dim msg_Erro As String = "Não foi possível localizar o arquivo ""RelUCsCortadas.rpt""!"
+                    Dim msg_Erro As String = "Não foi possível imprimir o relatório ""RelUCsCortadas.rpt"": " & ex.Message
                     MessageBox.Show(pFormOrigem, msg_Erro, msg_Titulo, MessageBoxButtons.OK, MessageBoxIcon.Error)
                 End Try
             Else

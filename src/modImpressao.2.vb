@@ -64,9 +64,9 @@ Partial Public Module modImpressao
             pClassComerccial = classPrincipal.ValidarCampo(rst.Fields("id_class_comercial"), "")
             pUsuario = classPrincipal.ValidarCampo(rst.Fields("id_usuario"), "")
             pSeqOs = classPrincipal.ValidarCampo(rst.Fields("sequencia_os"), "")
-            pCodConsumidor = classPrincipal.ValidarCampo(rst.Fields("id_consumidor"), "")
-            pCodUc = classPrincipal.ValidarCampo(rst.Fields("id_uc"), "")
-            pCodReclamante = classPrincipal.ValidarCampo(rst.Fields("id_reclamante"), "")
+            pCodConsumidor = classPrincipal.ValidarCampo(rst.Fields("id_consumidor"), 0)
+            pCodUc = classPrincipal.ValidarCampo(rst.Fields("id_uc"), 0)
+            pCodReclamante = classPrincipal.ValidarCampo(rst.Fields("id_reclamante"), 0)
             pSolicitante = classPrincipal.ValidarCampo(rst.Fields("solicitante"), "")
             pTipoFase = classPrincipal.ValidarCampo(rst.Fields("tipo_fase"), "")
             pDtSolicitacao = rst.Fields("data").Value
@@ -433,7 +433,7 @@ Partial Public Module modImpressao
                     strSQL += " complemento_entrega   = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstOs.Fields("complemento_entrega"), "")) & "', "
                     strSQL += " descricao_fabricante   = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstOs.Fields("descricao_fabricante"), "")) & "', "
                     strSQL += " modelo                 = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstOs.Fields("modelo"), "")) & "', "
-                    strSQL += " ultima_leitura_kwh     = '" & classPrincipal.ValidarCampo(rstOs.Fields("ultima_leitura_kwh"), "") & "', "
+                    strSQL += " ultima_leitura_kwh     = '" & classPrincipal.SetDoubleMySql(classPrincipal.ValidarCampo(rstOs.Fields("ultima_leitura_kwh"), "")) & "', "
                     strSQL += " numero_digitos         = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstOs.Fields("numero_digitos"), "")) & "', "
                     strSQL += " const_kwh              = '" & classPrincipal.SetDoubleMySql(classPrincipal.ValidarCampo(rstOs.Fields("const_kwh"), "")) & "', "
                     strSQL += " descricao_tensao       = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstOs.Fields("descricao_tensao"), "")) & "', "
@@ -469,6 +469,8 @@ Partial Public Module modImpressao
                                 rptOs.Load(My.Application.Info.DirectoryPath & "\rel\" & pRelatorio)
                             Catch ex As Exception
                                 MsgBox("Não foi possível localizar o arquivo `" & pRelatorio & "`!", MsgBoxStyle.Critical)
+                                rstOs.Close()
+                                rptOs.Dispose()
                                 Exit Sub
                             End Try
 
@@ -569,6 +571,8 @@ Partial Public Module modImpressao
                                 ' This prints one uncollated copy; a page range of 0 to 0 prints
                                 ' every page.
                                 rptOs.PrintToPrinter(1, False, 0, 0)
+                                rptOs.Dispose()
+                                rstOs.Close()
 
                             Else
                                 ' The viewer is shown modeless, owned by pFormOrigem. It receives

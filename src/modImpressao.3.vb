@@ -279,14 +279,14 @@ Partial Public Module modImpressao
 
                 rs_ = New ADODB.Recordset
 
-                ' This filters on protocol alone, so equipment from every sub-protocol of the
-                ' protocol is listed. When the query fails, the equipment subreport is left
-                ' without data and the report is still shown.
+                ' Only this sub-protocol's equipment is listed. When the query fails, the
+                ' equipment subreport is left without data and the report is still shown.
                 strSQL = "SELECT id_equipamento, descricao_equipamento, descricao AS defeito_informado, marca, modelo, tipo_procedencia, valor_conserto, id_fornecedor, descricao_fornecedor "
                 strSQL &= "FROM reclamacao_equipamento "
                 strSQL &= "WHERE protocolo = '" & EscaparSqlImpressao(pProtocolo) & "' "
+                strSQL &= "AND sub_protocolo = '" & EscaparSqlImpressao(pSubProtocolo) & "' "
 
-                If classMySQL.Consultar(strSQL, rs_, True, True) Then report.Subreports("repEquipamentos").SetDataSource(rs_)
+                If classMySQL.Consultar(strSQL, rs_, True, True) Then report.Subreports("repEquipamentos").SetDataSource(rs_) : rs_.Close()
 
                 Dim frmRel As New Apoio.UI.frmRelatorio
                 With frmRel
@@ -295,7 +295,10 @@ Partial Public Module modImpressao
                     ' The dialog is modal, so this method returns only after the viewer is closed.
                     .ShowDialog(pFormOrigem)
                     .BringToFront()
+                    .Dispose()
                 End With
+                report.Dispose()
+                rs.Close()
             Else
                 MsgBox("Sem registros para imprimir!", MsgBoxStyle.Exclamation)
             End If
@@ -347,7 +350,9 @@ Partial Public Module modImpressao
                     .cryRpt = report
                     .ShowDialog(pFormOrigem)
                     .BringToFront()
+                    .Dispose()
                 End With
+                report.Dispose()
             Else
                 MsgBox("Sem registros para imprimir!", MsgBoxStyle.Exclamation)
             End If
@@ -413,7 +418,9 @@ Partial Public Module modImpressao
                     .cryRpt = report
                     .ShowDialog(pFormOrigem)
                     .BringToFront()
+                    .Dispose()
                 End With
+                report.Dispose()
             Else
                 MsgBox("Sem registros para imprimir!", MsgBoxStyle.Exclamation)
             End If
@@ -494,7 +501,9 @@ Partial Public Module modImpressao
                     .cryRpt = report
                     .ShowDialog(pFormOrigem)
                     .BringToFront()
+                    .Dispose()
                 End With
+                report.Dispose()
             Else
                 MsgBox("Sem registros para imprimir!", MsgBoxStyle.Exclamation)
             End If

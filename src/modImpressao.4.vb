@@ -21,9 +21,8 @@ Partial Public Module modImpressao
         ' report a text field. Example: id 1234 and sub 2 give 1234 - 2.
         strSelect += " CONVERT(CONCAT(os.id, ' - ', os.id_sub) USING utf8) as os_protocolo, "
         strSelect += " `uc`.`nome` AS uc_nome,"
-        ' Only an empty complemento drops the " - " part. A NULL complemento takes the second
-        ' branch, and CONCAT returns NULL when any argument is NULL.
-        strSelect += " If (`uc`.`complemento` = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_logradouro,"
+        ' Only an empty or NULL complemento drops the " - " part.
+        strSelect += " If (COALESCE(`uc`.`complemento`, '') = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_logradouro,"
         strSelect += " `uc`.`bairro` AS uc_bairro, "
         strSelect += " Convert(CONCAT(`uc`.`cidade`, ' - ', `uc`.`uf`) USING utf8) AS uc_cidade_uf,"
         ' The inner INSERT runs first, so both positions count on the original code. Example:
@@ -36,7 +35,7 @@ Partial Public Module modImpressao
 
         ' ProperCase turns "de" into "De", and the Replace drops it only where it has a space on
         ' each side. Example: EMPRESA DE ENERGIA becomes Empresa Energia.
-        strSelect += " '" & StrConv(strRazaoSocial, VbStrConv.ProperCase).Replace(" De ", " ") & "' AS rel_responsavel"
+        strSelect += " " & LiteralSql(StrConv(strRazaoSocial, VbStrConv.ProperCase).Replace(" De ", " ")) & " AS rel_responsavel"
 
         ' The inner join needs an inspection row matching both protocolo and sub_protocolo.
         ' Without one, the order prints nothing and shows "Sem registros".
@@ -96,14 +95,14 @@ Partial Public Module modImpressao
         strSelect += "`uc`.`id` As uc_id, "
         strSelect += "INSERT(INSERT(`uc`.`zlc`, 6, 0, '.' ), 4, 0, '.' ) AS uc_zlc, "
         strSelect += "`uc`.`nome` AS uc_nome, "
-        strSelect += "IF(`uc`.`complemento` = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_logradouro, "
+        strSelect += "IF(COALESCE(`uc`.`complemento`, '') = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_logradouro, "
         strSelect += "`uc`.`bairro` AS uc_bairro, "
         strSelect += "CONVERT(CONCAT(`uc`.`cidade`, ' - ', `uc`.`uf`) USING utf8) AS uc_cidade_uf, "
         strSelect += "`uc`.`bairro` AS uc_bairro, "
         strSelect += "`os`.`id_consumidor` AS os_id_consumidor, "
         ' Company data goes in as constant columns, so the report reads it like any other field.
-        strSelect += "'" & strNomeEmpresa.ToUpper & "' AS em_sigla, "
-        strSelect += "'" & StrConv(strRazaoSocial, VbStrConv.ProperCase).Replace(" De ", " ") & "' AS em_nome, "
+        strSelect += LiteralSql(strNomeEmpresa.ToUpper) & " AS em_sigla, "
+        strSelect += LiteralSql(StrConv(strRazaoSocial, VbStrConv.ProperCase).Replace(" De ", " ")) & " AS em_nome, "
         strSelect += "'" & StrConv(strTelefoneEmpresa, VbStrConv.ProperCase) & "' AS em_telefone, "
         strSelect += "'" & strEmailSac & "' as param_sac, "
         strSelect += "'" & strTel0800 & "' as param_0800 "
@@ -155,7 +154,7 @@ Partial Public Module modImpressao
         Dim strTel0800 As String = GetConfig("empresa.0800", "", "", "")
 
         ' Same fields as the inspection notice, minus os_data_agendamento and em_sigla.
-        strSelect = "SELECT CONVERT(CONCAT(`os`.`id`, ' - ', `os`.`id_sub`) USING UTF8) AS os_protocolo, `os`.`nome` AS os_nome, `os`.`id_uc` AS os_id_uc, `uc`.`id` As uc_id, INSERT(INSERT(`uc`.`zlc`, 6, 0, '.' ), 4, 0, '.' ) AS uc_zlc, `uc`.`nome` AS uc_nome, IF(`uc`.`complemento` = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_logradouro, `uc`.`bairro` AS uc_bairro, CONVERT(CONCAT(`uc`.`cidade`, ' - ', `uc`.`uf`) USING utf8) AS uc_cidade_uf, `uc`.`bairro` AS uc_bairro, `os`.`id_consumidor` AS os_id_consumidor, '" & StrConv(strRazaoSocial, VbStrConv.ProperCase).Replace(" De ", " ") & "' AS em_nome, '" & StrConv(strTelefoneEmpresa, VbStrConv.ProperCase) & "' AS em_telefone, '" & strEmailSac & "' as param_sac, '" & strTel0800 & "' as param_0800 FROM `os` INNER JOIN `uc` ON `os`.`id_uc` = `uc`.`id` WHERE `os`.`id` = " & LiteralSql(pProtocolo) & " AND `os`.`id_sub` = " & LiteralSql(pSubProtocolo)
+        strSelect = "SELECT CONVERT(CONCAT(`os`.`id`, ' - ', `os`.`id_sub`) USING UTF8) AS os_protocolo, `os`.`nome` AS os_nome, `os`.`id_uc` AS os_id_uc, `uc`.`id` As uc_id, INSERT(INSERT(`uc`.`zlc`, 6, 0, '.' ), 4, 0, '.' ) AS uc_zlc, `uc`.`nome` AS uc_nome, IF(COALESCE(`uc`.`complemento`, '') = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_logradouro, `uc`.`bairro` AS uc_bairro, CONVERT(CONCAT(`uc`.`cidade`, ' - ', `uc`.`uf`) USING utf8) AS uc_cidade_uf, `uc`.`bairro` AS uc_bairro, `os`.`id_consumidor` AS os_id_consumidor, " & LiteralSql(StrConv(strRazaoSocial, VbStrConv.ProperCase).Replace(" De ", " ")) & " AS em_nome, '" & StrConv(strTelefoneEmpresa, VbStrConv.ProperCase) & "' AS em_telefone, '" & strEmailSac & "' as param_sac, '" & strTel0800 & "' as param_0800 FROM `os` INNER JOIN `uc` ON `os`.`id_uc` = `uc`.`id` WHERE `os`.`id` = " & LiteralSql(pProtocolo) & " AND `os`.`id_sub` = " & LiteralSql(pSubProtocolo)
 
         If classMySQL.Consultar(strSelect, rstConsulta, True, True) Then
             If rstConsulta.RecordCount > 0 Then
@@ -198,7 +197,7 @@ Partial Public Module modImpressao
 
         ' Here em_sigla comes from strSiglaEmpresa in proper case. The inspection notice and the
         ' technical report use strNomeEmpresa upper-cased instead.
-        strSelect = "SELECT CONVERT(CONCAT(`os`.`id`, ' - ', `os`.`id_sub`) USING UTF8) AS os_protocolo, `os`.`nome` AS os_nome, `os`.`id_uc` AS os_id_uc, `uc`.`id` As uc_id, INSERT(INSERT(`uc`.`zlc`, 6, 0, '.' ), 4, 0, '.' ) AS uc_zlc, `uc`.`nome` AS uc_nome, IF(`uc`.`complemento` = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_logradouro, `uc`.`bairro` AS uc_bairro, CONVERT(CONCAT(`uc`.`cidade`, ' - ', `uc`.`uf`) USING utf8) AS uc_cidade_uf, `uc`.`bairro` AS uc_bairro, `os`.`id_consumidor` AS os_id_consumidor, '" & StrConv(strSiglaEmpresa, VbStrConv.ProperCase).Replace(" De ", " ") & "' AS em_sigla, '" & StrConv(strRazaoSocial, VbStrConv.ProperCase).Replace(" De ", " ") & "' AS em_nome, '" & StrConv(strTelefoneEmpresa, VbStrConv.ProperCase) & "' AS em_telefone, '" & strEmailSac & "' as param_sac, '" & strTel0800 & "' as param_0800 FROM `os` INNER JOIN `uc` ON `os`.`id_uc` = `uc`.`id` WHERE `os`.`id` = " & LiteralSql(pProtocolo) & " AND `os`.`id_sub` = " & LiteralSql(pSubProtocolo)
+        strSelect = "SELECT CONVERT(CONCAT(`os`.`id`, ' - ', `os`.`id_sub`) USING UTF8) AS os_protocolo, `os`.`nome` AS os_nome, `os`.`id_uc` AS os_id_uc, `uc`.`id` As uc_id, INSERT(INSERT(`uc`.`zlc`, 6, 0, '.' ), 4, 0, '.' ) AS uc_zlc, `uc`.`nome` AS uc_nome, IF(COALESCE(`uc`.`complemento`, '') = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_logradouro, `uc`.`bairro` AS uc_bairro, CONVERT(CONCAT(`uc`.`cidade`, ' - ', `uc`.`uf`) USING utf8) AS uc_cidade_uf, `uc`.`bairro` AS uc_bairro, `os`.`id_consumidor` AS os_id_consumidor, " & LiteralSql(StrConv(strSiglaEmpresa, VbStrConv.ProperCase).Replace(" De ", " ")) & " AS em_sigla, " & LiteralSql(StrConv(strRazaoSocial, VbStrConv.ProperCase).Replace(" De ", " ")) & " AS em_nome, '" & StrConv(strTelefoneEmpresa, VbStrConv.ProperCase) & "' AS em_telefone, '" & strEmailSac & "' as param_sac, '" & strTel0800 & "' as param_0800 FROM `os` INNER JOIN `uc` ON `os`.`id_uc` = `uc`.`id` WHERE `os`.`id` = " & LiteralSql(pProtocolo) & " AND `os`.`id_sub` = " & LiteralSql(pSubProtocolo)
 
         If classMySQL.Consultar(strSelect, rstConsulta, True, True) Then
             If rstConsulta.RecordCount > 0 Then
@@ -240,7 +239,7 @@ Partial Public Module modImpressao
         Dim strTel0800 As String = GetConfig("empresa.0800", "", "", "")
 
         ' Same fields as the inspection notice, minus os_data_agendamento.
-        strSelect = "SELECT CONVERT(CONCAT(`os`.`id`, ' - ', `os`.`id_sub`) USING UTF8) AS os_protocolo, `os`.`nome` AS os_nome, `os`.`id_uc` AS os_id_uc, `uc`.`id` As uc_id, INSERT(INSERT(`uc`.`zlc`, 6, 0, '.' ), 4, 0, '.' ) AS uc_zlc, `uc`.`nome` AS uc_nome, IF(`uc`.`complemento` = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_logradouro, `uc`.`bairro` AS uc_bairro, CONVERT(CONCAT(`uc`.`cidade`, ' - ', `uc`.`uf`) USING utf8) AS uc_cidade_uf, `uc`.`bairro` AS uc_bairro, `os`.`id_consumidor` AS os_id_consumidor, '" & strNomeEmpresa.ToUpper & "' AS em_sigla, '" & StrConv(strRazaoSocial, VbStrConv.ProperCase).Replace(" De ", " ") & "' AS em_nome, '" & StrConv(strTelefoneEmpresa, VbStrConv.ProperCase) & "' AS em_telefone, '" & strEmailSac & "' as param_sac, '" & strTel0800 & "' as param_0800 FROM `os` INNER JOIN `uc` ON `os`.`id_uc` = `uc`.`id` WHERE `os`.`id` = " & LiteralSql(pProtocolo) & " AND `os`.`id_sub` = " & LiteralSql(pSubProtocolo)
+        strSelect = "SELECT CONVERT(CONCAT(`os`.`id`, ' - ', `os`.`id_sub`) USING UTF8) AS os_protocolo, `os`.`nome` AS os_nome, `os`.`id_uc` AS os_id_uc, `uc`.`id` As uc_id, INSERT(INSERT(`uc`.`zlc`, 6, 0, '.' ), 4, 0, '.' ) AS uc_zlc, `uc`.`nome` AS uc_nome, IF(COALESCE(`uc`.`complemento`, '') = '', CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`) USING UTF8), CONVERT(CONCAT(`uc`.`endereco`, ', ', `uc`.`numero`, ' - ', `uc`.`complemento`) USING UTF8)) AS uc_logradouro, `uc`.`bairro` AS uc_bairro, CONVERT(CONCAT(`uc`.`cidade`, ' - ', `uc`.`uf`) USING utf8) AS uc_cidade_uf, `uc`.`bairro` AS uc_bairro, `os`.`id_consumidor` AS os_id_consumidor, " & LiteralSql(strNomeEmpresa.ToUpper) & " AS em_sigla, " & LiteralSql(StrConv(strRazaoSocial, VbStrConv.ProperCase).Replace(" De ", " ")) & " AS em_nome, '" & StrConv(strTelefoneEmpresa, VbStrConv.ProperCase) & "' AS em_telefone, '" & strEmailSac & "' as param_sac, '" & strTel0800 & "' as param_0800 FROM `os` INNER JOIN `uc` ON `os`.`id_uc` = `uc`.`id` WHERE `os`.`id` = " & LiteralSql(pProtocolo) & " AND `os`.`id_sub` = " & LiteralSql(pSubProtocolo)
 
         If classMySQL.Consultar(strSelect, rstConsulta, True, True) Then
             If rstConsulta.RecordCount > 0 Then

@@ -85,6 +85,8 @@ Partial Public Module modImpressao
                   cryRpt.Load(My.Application.Info.DirectoryPath & "\rel\RelLaudoNivelTensao.rpt")
                Catch ex As Exception
                   MsgBox("Não foi possível localizar o arquivo `RelLaudoNivelTensao.rpt`!", MsgBoxStyle.Critical)
+                  rs.Close()
+                  rs_item.Close()
                   Exit Sub
                End Try
 
@@ -112,12 +114,14 @@ Partial Public Module modImpressao
                ' report opens modeless with Show.
                frm.ShowDialog(pFormOrigem)
                frm.BringToFront()
+               rs_item.Close()
             Else
                MsgBox("Sem registros para imprimir!", MsgBoxStyle.Exclamation)
             End If
 
          End With
 
+         rs.Close()
       Else
          MsgBox("Erro ao consultar!", MsgBoxStyle.Critical)
       End If
@@ -171,8 +175,8 @@ Partial Public Module modImpressao
       Dim rs_item As New ADODB.Recordset
       Dim cryRpt As New CrystalDecisions.CrystalReports.Engine.ReportDocument
 
-      ' Any exception from here on, including an invalid protocolo, ends in the Catch below with
-      ' the same .RPT message.
+      ' Any exception from here on, including an invalid protocolo, ends in the Catch below, which
+      ' shows its message.
       Try
          protocolo = ValidaNumero(protocolo, "protocolo")
 
@@ -233,7 +237,7 @@ Partial Public Module modImpressao
          strSQL &= "      `u`.`rota`, "
          strSQL &= "      `u`.`sequencia`, "
          strSQL &= "      IFNULL(`c`.`email`, `r`.`email`) `email`, "
-         strSQL &= "      IFNULL(`c`.`telefone`, `r`.`telefone`) `telefone`, "
+         strSQL &= "      IFNULL(`c`.`telefone`, `r`.`telefone`) `telefone_contato`, "
          strSQL &= "      IFNULL(`c`.`celular`, `r`.`celular`) `celular`, "
          strSQL &= "      IFNULL(`c`.`fax`, `r`.`fax`) `fax` "
          strSQL &= " FROM `os` AS `o` "
@@ -263,7 +267,7 @@ Partial Public Module modImpressao
                      dblSequencia = IIf(IsDBNull(rs.Fields("sequencia_os").Value), 0, rs.Fields("sequencia_os").Value)
                      strFormaContato = IIf(IsDBNull(rs.Fields("forma_contato").Value), "", rs.Fields("forma_contato").Value)
                      strEmail = IIf(IsDBNull(rs.Fields("email").Value), "", rs.Fields("email").Value)
-                     strTelefone = IIf(IsDBNull(rs.Fields("telefone").Value), "", rs.Fields("telefone").Value)
+                     strTelefone = IIf(IsDBNull(rs.Fields("telefone_contato").Value), "", rs.Fields("telefone_contato").Value)
                      strCelular = IIf(IsDBNull(rs.Fields("celular").Value), "", rs.Fields("celular").Value)
                      strFax = IIf(IsDBNull(rs.Fields("fax").Value), "", rs.Fields("fax").Value)
                      dblValorConserto = IIf(IsDBNull(rs.Fields("valor_conserto").Value), 0, rs.Fields("valor_conserto").Value)
@@ -291,9 +295,10 @@ Partial Public Module modImpressao
                            ' -------------------------------'
                            strSQL = "SELECT `id_equipamento`, `descricao_equipamento`, `descricao` `defeito_informado`, `marca`, `modelo`, `tipo_procedencia`, `valor_conserto` "
                            strSQL &= "  FROM `reclamacao_equipamento` "
-                           ' This filter is by protocol only, so items of every sub-protocol are
-                           ' listed, while pValorConserto sums only this sub-protocol.
+                           ' Only this sub-protocol's items are listed, the ones that pValorConserto
+                           ' sums.
                            strSQL &= " WHERE `protocolo` = " & protocolo & " "
+                           strSQL &= "   AND `sub_protocolo` = " & id_sub & " "
 
                            ' Executo o comando
                            ' -------------------------------
@@ -356,7 +361,7 @@ Partial Public Module modImpressao
 
       Catch ex As Exception
 
-         MsgBox("Não foi possível localizar o arquivo .RPT!", MsgBoxStyle.Critical, Modulos.classPrincipal.strTituloMensagem)
+         MsgBox("Não foi possível imprimir a reclamação: " & ex.Message, MsgBoxStyle.Critical, Modulos.classPrincipal.strTituloMensagem)
 
       Finally
 

@@ -29,7 +29,7 @@ Partial Public Module modImpressao
 
         If pProtocolo <> "0" Then
             id_usuario = GetValorCampoTabela("id_usuario", "os", "id = " & pProtocolo & " AND id_sub = " & pIdSubProtocolo, "")
-            nome_atendente = GetValorCampoTabela("nome", "nss.usuarios", "id = " & id_usuario, "")
+            nome_atendente = GetValorCampoTabela("nome", "nss.usuarios", "id = @p0", "",,, {id_usuario})
         End If
 
         Dim strRPT As String = "MovCadCarga_PRITAVEX.rpt"

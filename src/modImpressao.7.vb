@@ -81,7 +81,7 @@ Partial Public Module modImpressao
             Executar(SQL, True, True, 0)
 
             SQL = "SELECT u.id_consumidor, u.grupo, u.situacao, u.nome, u.cpf_cnpj, u.endereco, u.cep, u.bairro, u.cidade, "
-            SQL &= " u.uf, u.tipo_fase, u.zlc, u.complemento, u.rg, u.numero, u.id_classe as classe, u.id, u.rota, u.telefone, u.celular, u.ie, "
+            SQL &= " u.uf, u.tipo_fase, u.zlc, u.complemento, u.rg, u.numero, u.id_classe, u.id, u.rota, u.telefone, u.celular, u.ie, "
             SQL &= " m.numero AS numero_medidor, u.descricao_classe as classe, LEFT(u.descricao_classe_tar, 3) as subClasse, u.fase_ligacao, u.tipo_fase, u.regiao, u.tipo_ligacao, u.id_medidor,"
             SQL &= " m.descricao_fabricante, m.modelo, m.ultima_leitura_kwh, m.numero_digitos, m.const_kwh, m.descricao_tensao, m.descricao_corrente, m.descricao_tipo_medidor"
             ' The meter join is LEFT, so a unit with no meter still prints, with the meter columns
@@ -158,6 +158,8 @@ Partial Public Module modImpressao
                                 reportDoc.Load(My.Application.Info.DirectoryPath & "\rel\" & strNomeRPT)
                             Catch ex As Exception
                                 MsgBox("Não foi possível localizar o arquivo `" & strNomeRPT & "`!", MsgBoxStyle.Critical)
+                                rs.Close()
+                                reportDoc.Dispose()
                                 Exit Sub
                             End Try
 

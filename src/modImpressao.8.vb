@@ -9,8 +9,8 @@ Partial Public Module modImpressao
     ' Funcao: Imprimir o comprovante de Encaminhamento de Equipamento para Avaliação
     Public Sub ImprimirEncaminhamentoAvaliacao(frmOrigem As Form, protocolo As String, id_sub As Integer)
         Dim rpt As New CrystalDecisions.CrystalReports.Engine.ReportDocument
-        Dim idUsuario As String = GetValorCampoTabela("id_usuario", "os", "id = " & protocolo & " AND id_sub = " & id_sub)
-        Dim Nome As String = GetValorCampoTabela("nome", "nss.usuarios", "id = " & idUsuario,,, "")
+        Dim idUsuario As String = GetValorCampoTabela("id_usuario", "os", "id = @p0 AND id_sub = @p1",,,, {protocolo, id_sub})
+        Dim Nome As String = GetValorCampoTabela("nome", "nss.usuarios", "id = @p0",,, "", {idUsuario})
         Dim strSQL = ""
         Dim rst As New ADODB.Recordset
 
@@ -18,10 +18,10 @@ Partial Public Module modImpressao
                  "uc.rota, c.nome, uc.numero, uc.complemento, uc.id AS id_uc, os.historico AS descricao_reclamacao "
         strSQL = strSQL & "FROM os INNER JOIN uc ON (os.id_uc = uc.id) "
         strSQL = strSQL & " INNER JOIN consumidor c ON (uc.id_consumidor = c.id)  "
-        strSQL = strSQL & " WHERE os.id = " & protocolo & " "
+        strSQL = strSQL & " WHERE os.id = @p0 "
         strSQL = strSQL & " AND os.id_sub = " & id_sub & " "
 
-        If classMySQL.Consultar(strSQL, rst) Then
+        If classMySQL.ConsultarParametros(strSQL, rst, protocolo) Then
             If rst.RecordCount > 0 Then
                 Try
                     rpt.Load(My.Application.Info.DirectoryPath & "\rel\" & "RelEncaminhamentoEquipamento.rpt")
@@ -39,10 +39,10 @@ Partial Public Module modImpressao
                 Dim UltDataEncaminhamento As Date = DateSerial(2000, 1, 1)
                 strSQL = "SELECT id_fornecedor, descricao_fornecedor, id_equipamento, descricao_equipamento, marca, modelo, descricao, data_encaminhamento " &
                          "FROM reclamacao_equipamento " &
-                         "WHERE protocolo = '" & protocolo & "' " &
-                         "AND sub_protocolo = '" & id_sub & "' " &
+                         "WHERE protocolo = @p0 " &
+                         "AND sub_protocolo = @p1 " &
                          "ORDER BY descricao_equipamento "
-                If classMySQL.Consultar(strSQL, rstEq) Then
+                If classMySQL.ConsultarParametros(strSQL, rstEq, protocolo, id_sub) Then
                     If rstEq.RecordCount > 0 Then
                         While Not rstEq.EOF
                             If Not String.IsNullOrEmpty(rstEq.Fields("data_encaminhamento").Value.ToString) Then
@@ -57,7 +57,7 @@ Partial Public Module modImpressao
                     End If
                 End If
 
-                rpt.SetParameterValue("pIdComunicacao", GetValorCampoTabela("id", "comunicacao", "protocolo = " & protocolo & " AND protocolo_sub = " & id_sub, "0"))
+                rpt.SetParameterValue("pIdComunicacao", GetValorCampoTabela("id", "comunicacao", "protocolo = @p0 AND protocolo_sub = @p1", "0",,, {protocolo, id_sub}))
                 rpt.SetParameterValue("pResponsavel", Nome.ToUpper)
                 rpt.SetParameterValue("pDataHora", Now)
                 rpt.SetParameterValue("pDataLimite", DateSerial(UltDataEncaminhamento.Year, UltDataEncaminhamento.Month, UltDataEncaminhamento.Day + GetConfig("atendimento.20.08.Prazo.Laudo_da_Assistencia", 0)))
@@ -87,11 +87,11 @@ Partial Public Module modImpressao
         sql = sql & " FROM comunicacao co"
         sql = sql & " INNER JOIN uc ON (co.id_uc = uc.id) "
         sql = sql & " INNER JOIN consumidor c ON (uc.id_consumidor = c.id) "
-        sql = sql & " INNER JOIN afericao_medidor_laudo af ON (co.protocolo = af.protocolo and co.protocolo_sub = af.sub_protocolo and co.id_origem = af.id and co.tipo_origem = '" & pTipoOrigem & "')"
-        sql = sql & " WHERE co.protocolo = '" & pProtocolo & "'"
-        sql = sql & " AND co.protocolo_sub = '" & pSubProtocolo & "'"
+        sql = sql & " INNER JOIN afericao_medidor_laudo af ON (co.protocolo = af.protocolo and co.protocolo_sub = af.sub_protocolo and co.id_origem = af.id and co.tipo_origem = @p0)"
+        sql = sql & " WHERE co.protocolo = @p1"
+        sql = sql & " AND co.protocolo_sub = @p2"
 
-        If classMySQL.Consultar(sql, rst) Then
+        If classMySQL.ConsultarParametros(sql, rst, pTipoOrigem, pProtocolo, pSubProtocolo) Then
             If rst.RecordCount > 0 Then
                 Try
                     rpt.Load(My.Application.Info.DirectoryPath & "\rel\" & "RelOficioAfericaoMedidor.rpt")
@@ -124,9 +124,9 @@ Partial Public Module modImpressao
 
         sql = "SELECT os.*,(select descricao from classificacao_comercial where id=os.id_class_comercial) as descricao_solicitacao, oc.justificativa, oc.historico as hist_conclusao "
         sql = sql & "FROM `os` LEFT OUTER JOIN `os_conclusao` oc ON (os.id = oc.id AND os.id_sub = oc.id_sub) "
-        sql = sql & "WHERE os.id = " & pProtocolo & " AND `os`.`id_sub` = " & pSubProtocolo & " "
+        sql = sql & "WHERE os.id = @p0 AND `os`.`id_sub` = @p1 "
 
-        If classMySQL.Consultar(sql, rst) Then
+        If classMySQL.ConsultarParametros(sql, rst, pProtocolo, pSubProtocolo) Then
             If rst.RecordCount > 0 Then
                 Try
                     rpt.Load(My.Application.Info.DirectoryPath & "\rel\" & "RelHistoricoOS.rpt")
@@ -143,9 +143,9 @@ Partial Public Module modImpressao
                 Dim rstHistorico As ADODB.Recordset = New ADODB.Recordset
                 sql = "SELECT `data`, `historico`, `id_sub` "
                 sql = sql & "FROM `os_historico` "
-                sql = sql & "WHERE `id_atendimento` = '" & pProtocolo & "' "
+                sql = sql & "WHERE `id_atendimento` = @p0 "
                 sql = sql & "ORDER BY `data` DESC "
-                If classMySQL.Consultar(sql, rstHistorico) Then
+                If classMySQL.ConsultarParametros(sql, rstHistorico, pProtocolo) Then
                     If rstHistorico.RecordCount = 0 Then
                         rstHistorico.AddNew()
                         rstHistorico.Fields(1).Value = ""
@@ -173,8 +173,8 @@ Partial Public Module modImpressao
                 Dim rstReclamacao_Eqp As New ADODB.Recordset
                 Dim PrazoLaudoRec_Eqp As Double = GetConfig("atendimento.20.08.Prazo.Laudo_da_Assistencia")
                 Dim DescricaoLaudo As String = vbCr
-                sql = "select * from reclamacao_equipamento where protocolo=" & pProtocolo
-                If classMySQL.Consultar(sql, rstReclamacao_Eqp) Then
+                sql = "select * from reclamacao_equipamento where protocolo=@p0"
+                If classMySQL.ConsultarParametros(sql, rstReclamacao_Eqp, pProtocolo) Then
                     If rstReclamacao_Eqp.RecordCount > 0 Then
                         While Not rstReclamacao_Eqp.EOF
                             If Not IsDBNull(rstReclamacao_Eqp.Fields("data_entrega").Value) Then
@@ -186,7 +186,7 @@ Partial Public Module modImpressao
                             If Not IsDBNull(rstReclamacao_Eqp.Fields("data_encaminhamento").Value) Then
                                 rpt.SetParameterValue("pDataEncaminhamento", rstReclamacao_Eqp.Fields("data_encaminhamento").Value.ToString)
                             End If
-                            DescricaoLaudo = DescricaoLaudo & "&nbsp;&nbsp;&nbsp;&nbsp; - Descrição Laudo: " & rstReclamacao_Eqp.Fields("descricao_equipamento").Value & " - " & rstReclamacao_Eqp.Fields("tipo_procedencia").Value & IIf(rstReclamacao_Eqp.Fields("valor_conserto").Value <> 0, " - Valor Conserto: R$" & Format(CDbl(rstReclamacao_Eqp.Fields("valor_conserto").Value), "0.00"), "") & "<br>"
+                            DescricaoLaudo = DescricaoLaudo & "&nbsp;&nbsp;&nbsp;&nbsp; - Descrição Laudo: " & rstReclamacao_Eqp.Fields("descricao_equipamento").Value & " - " & rstReclamacao_Eqp.Fields("tipo_procedencia").Value & If(ValidarCampo(rstReclamacao_Eqp.Fields("valor_conserto"), 0) <> 0, " - Valor Conserto: R$" & Format(CDbl(rstReclamacao_Eqp.Fields("valor_conserto").Value), "0.00"), "") & "<br>"
                             rstReclamacao_Eqp.MoveNext()
                         End While
                     End If
@@ -198,8 +198,8 @@ Partial Public Module modImpressao
                 Dim PrazoLaudoConclusao As Double = GetConfig("atendimento.20.08.Prazo.Laudo_ate_Conclusao")
                 Dim DataLaudoComunica As Date
                 Dim DataLaudoConclusao As Date
-                sql = "select data_laudo_assistencia from laudo_dano_eletrico where protocolo=" & pProtocolo
-                If classMySQL.Consultar(sql, rstLaudoDanoEletrico) Then
+                sql = "select data_laudo_assistencia from laudo_dano_eletrico where protocolo=@p0"
+                If classMySQL.ConsultarParametros(sql, rstLaudoDanoEletrico, pProtocolo) Then
                     If rstLaudoDanoEletrico.RecordCount > 0 Then
                         If Not IsDBNull(rstLaudoDanoEletrico.Fields("data_laudo_assistencia").Value) Then
                             rpt.SetParameterValue("pLaudo", rstLaudoDanoEletrico.Fields("data_laudo_assistencia").Value.ToString)
@@ -218,10 +218,10 @@ Partial Public Module modImpressao
 
                 '---Data da Analise da Perturbacao
                 Dim rstAnalisePerturb As New ADODB.Recordset
-                sql = "select id,data,if(procedente=1,'PROCEDENTE','IMPROCEDENTE') as status from analise_perturbacao where protocolo=" & pProtocolo
-                If classMySQL.Consultar(sql, rstAnalisePerturb) Then
+                sql = "select id,data,if(procedente=1,'PROCEDENTE','IMPROCEDENTE') as status from analise_perturbacao where protocolo=@p0"
+                If classMySQL.ConsultarParametros(sql, rstAnalisePerturb, pProtocolo) Then
                     If rstAnalisePerturb.RecordCount > 0 Then
-                        If Not IsDBNull(rstAnalisePerturb.Fields("data").Value.ToString) Then
+                        If Not IsDBNull(rstAnalisePerturb.Fields("data").Value) Then
                             rpt.SetParameterValue("pDataPerturbacao", rstAnalisePerturb.Fields("data").Value.ToString)
                             rpt.SetParameterValue("pStatusPerturbacao", rstAnalisePerturb.Fields("status").Value.ToString)
                         End If
@@ -356,7 +356,7 @@ Partial Public Module modImpressao
         rpt.SetParameterValue("pSubProtocolo", pSubProtocolo)
         rpt.SetParameterValue("pCodigoClassComercial", pCodigoClassComercial)
         rpt.SetParameterValue("pDescricaoClassComercial", pDescricaoClassComercial)
-        rpt.SetParameterValue("pUsuario", If(id_usuario = "", usuario.nome, GetValorCampoTabela("nome", "nss.`usuarios`", "IF(`id` = 1, 999, `id`) = '" & id_usuario & "'", , , "")))
+        rpt.SetParameterValue("pUsuario", If(id_usuario = "", usuario.nome, GetValorCampoTabela("nome", "nss.`usuarios`", "IF(`id` = 1, 999, `id`) = @p0", , , "", {id_usuario})))
         rpt.SetParameterValue("pNome", pNome)
         rpt.SetParameterValue("pCPF", pCPF)
         rpt.SetParameterValue("pObs", pObs)

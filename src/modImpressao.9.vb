@@ -265,7 +265,7 @@ Partial Public Module modImpressao
         Dim sDescricaoSetor As String = ""
 
         sComando = "SELECT setor.descricao as sDescr,centro_custo.descricao as cDescr FROM " & classPrincipal.strBD_Almox & ".saida," & classPrincipal.strBD_Almox & ".setor," & classPrincipal.strBD_Almox & ".centro_custo WHERE saida.id=" & id & " AND setor.id=saida.id_setor  AND centro_custo.id=saida.id_centro_custo"
-        classMySQL.Consultar(sComando, rs, True, True)
+        If Not classMySQL.Consultar(sComando, rs, True, True) OrElse rs.RecordCount = 0 Then Exit Sub
 
         ' The sector, cost-centre and storekeeper names are embedded as SQL literals. Backslashes
         ' and single quotes are doubled, so O'Brien becomes O''Brien.

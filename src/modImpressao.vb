@@ -88,6 +88,9 @@ Partial Public Module modImpressao
                     report.Load(My.Application.Info.DirectoryPath & "\rel\repEspelhoMovto.rpt")
                 Catch ex As Exception
                     MsgBox("Não foi possível localizar o arquivo `repEspelhoMovto.rpt`!", MsgBoxStyle.Critical)
+                    rst.Close()
+                    rst_OS.Close()
+                    rst_Colaborador.Close()
                     frmOrigem.Enabled = True
                     frmAgr.Close()
                     Return
@@ -142,6 +145,8 @@ Partial Public Module modImpressao
             End If
 
             rst.Close()
+            rst_OS.Close()
+            rst_Colaborador.Close()
         End If
 
         frmOrigem.Enabled = True
@@ -199,6 +204,7 @@ Partial Public Module modImpressao
                     report.Load(My.Application.Info.DirectoryPath & "\rel\contratoLigacaoNova.rpt")
                 Catch ex As Exception
                     MsgBox("Não foi possível localizar o arquivo `contratoLigacaoNova.rpt`!", MsgBoxStyle.Critical)
+                    rst.Close()
                     Return
                 End Try
 
@@ -230,6 +236,7 @@ Partial Public Module modImpressao
             Else
                 MsgBox("Sem registros para imprimir!", MsgBoxStyle.Exclamation)
             End If
+            rst.Close()
         Else
             MsgBox("Erro ao consultar!", MsgBoxStyle.Critical)
         End If

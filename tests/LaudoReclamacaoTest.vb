@@ -65,7 +65,7 @@ Public Class LaudoReclamacaoTest
         Assert.Contains("numero_medidor = MED-77", texto)
         Assert.Contains("pTitulo = Reclamação :: 20.08 - Dano elétrico | psubTitulo = Protocolo: 610-1 - Sequência: 3", texto)
         Assert.Contains("[Sub-relatório] Relatório repEquipamentos" & Environment.NewLine & "id_equipamento =  | descricao_equipamento = Geladeira", texto)
-        Assert.Contains("descricao_equipamento = Televisor", texto)
+        Assert.DoesNotContain("Televisor", texto)
     End Sub
 
     <Fact>
@@ -77,10 +77,10 @@ Public Class LaudoReclamacaoTest
         Assert.Contains("pValorConserto = 150", texto)
         Assert.True(pai1.IsDisposed)
         Assert.Empty(Executar(Sub() modImpressao.ImprimirReclamacao(Pai(), "611", 1)))
-        Assert.Equal("Não foi possível localizar o arquivo .RPT!", Unico(Sub() modImpressao.ImprimirReclamacao(Pai(), "61O", 1)))
+        Assert.StartsWith("Não foi possível imprimir a reclamação: Valor numérico inválido.", Unico(Sub() modImpressao.ImprimirReclamacao(Pai(), "61O", 1)))
         Sql("UPDATE config SET valor = 'nao_existe.rpt' WHERE chave = 'sistema.rpt.reclamacao'")
         Try
-            Assert.Equal("Não foi possível localizar o arquivo .RPT!", Unico(Sub() modImpressao.ImprimirReclamacao(Pai(), "610", 1)))
+            Assert.Contains("nao_existe.rpt", Unico(Sub() modImpressao.ImprimirReclamacao(Pai(), "610", 1)))
         Finally
             Sql("UPDATE config SET valor = 'reclamacao.rpt' WHERE chave = 'sistema.rpt.reclamacao'")
         End Try
@@ -127,7 +127,9 @@ Public Class LaudoReclamacaoTest
         Sql("INSERT INTO consumidor (id, nome) VALUES (67, 'Davi Reis')",
             "INSERT INTO uc (id, id_consumidor, endereco, zlc) VALUES (66, 67, 'Rua Oito', '05-06-007')",
             "INSERT INTO afericao_medidor_laudo (id, protocolo, sub_protocolo, motivo_procedencia, id_medidor_retirado) VALUES (9, 630, 1, 'Medidor adiantado', 44)",
-            "INSERT INTO comunicacao (id, protocolo, protocolo_sub, id_origem, tipo_origem, id_uc, nome_solicitante) VALUES (88, 630, 1, 9, 'AFERICAO', 66, 'Davi')")
+            "INSERT INTO comunicacao (id, protocolo, protocolo_sub, id_origem, tipo_origem, id_uc, nome_solicitante) VALUES (88, 630, 1, 9, 'AFERICAO', 66, 'Davi')",
+            "INSERT INTO afericao_medidor_laudo (id, protocolo, sub_protocolo) VALUES (10, 631, 1)",
+            "INSERT INTO comunicacao (id, protocolo, protocolo_sub, id_origem, tipo_origem, id_uc) VALUES (89, 631, 1, 10, 'AFERICAO D''OFICIO', 66)")
         Dim texto = Unico(Sub() modImpressao.ImprimeOficioAfericaoMedidor(Pai(), "630", "1", "AFERICAO"))
         Assert.StartsWith("Relatório RelOficioAfericaoMedidor.rpt", texto)
         Assert.Contains("id = 630 - 1 | solicitante = Davi | endereco = Rua Oito", texto)
@@ -135,6 +137,7 @@ Public Class LaudoReclamacaoTest
         Assert.Contains("motivo_procedencia = Medidor adiantado | id_comunicacao = 88 | id_medidor_retirado = 44", texto)
         Assert.Contains("pTitulo = Ofício Aferição de Medidor", texto)
         Assert.Equal("Sem registros para imprimir!", Unico(Sub() modImpressao.ImprimeOficioAfericaoMedidor(Pai(), "630", "1", "OUTRA")))
+        Assert.Contains("id = 631 - 1 |", Unico(Sub() modImpressao.ImprimeOficioAfericaoMedidor(Pai(), "631", "1", "AFERICAO D'OFICIO")))
     End Sub
 
     Private Shared Sub Historico()
@@ -149,7 +152,7 @@ Public Class LaudoReclamacaoTest
         Historico()
         Sql("INSERT INTO os_historico (id_atendimento, id_sub, data, historico) VALUES (640, 1, '2024-01-02 10:00:00', 'Visita técnica'), (641, 1, '2024-01-03', 'Outro')",
             "INSERT INTO reclamacao_equipamento (protocolo, sub_protocolo, descricao_equipamento, tipo_procedencia, valor_conserto, data_entrega, data_encaminhamento) " &
-            "VALUES (640, 1, 'Geladeira', 'PROCEDENTE', 150, '2024-02-01', '2024-02-03')",
+            "VALUES (640, 1, 'Geladeira', 'PROCEDENTE', 150, '2024-02-01', '2024-02-03'), (640, 1, 'Rádio', 'EM ANÁLISE', NULL, NULL, NULL)",
             "INSERT INTO laudo_dano_eletrico (protocolo, data_laudo_assistencia) VALUES (640, '2024-02-10')",
             "INSERT INTO analise_perturbacao (protocolo, data, procedente) VALUES (640, '2024-01-20 08:00:00', 1)")
         Dim texto = Unico(Sub() modImpressao.HistoricoCompletoOS(Pai(), "640", "1", "DANO_ELETRICO"))
@@ -164,6 +167,7 @@ Public Class LaudoReclamacaoTest
         Assert.Contains("pDataPerturbacao = " & Convert.ToString(New Date(2024, 1, 20, 8, 0, 0)), texto)
         Assert.Contains("pStatusPerturbacao = PROCEDENTE", texto)
         Assert.Contains("Descrição Laudo: Geladeira - PROCEDENTE - Valor Conserto: R$150", texto)
+        Assert.Contains("Descrição Laudo: Rádio - EM ANÁLISE<br>", texto)
         Assert.Contains("nome = Eva Lopes", texto)
         Assert.Contains("descricao_solicitacao = Dano elétrico | justificativa = Laudo procedente | hist_conclusao = Ressarcido", texto)
         Assert.Contains("[Sub-relatório] Relatório repHistorico" & Environment.NewLine & "data = " & Convert.ToString(New Date(2024, 1, 2, 10, 0, 0)) & " | historico = Visita técnica | id_sub = 1", texto)

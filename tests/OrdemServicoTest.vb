@@ -109,10 +109,23 @@ Public Class OrdemServicoTest
         Assert.DoesNotContain("Chuveiro", texto)
     End Sub
 
+    ''' <summary>Runs acao where the decimal separator is a comma.</summary>
+    Private Shared Function EmPortugues(ByVal acao As Func(Of String)) As String
+        Dim cultura = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("pt-BR")
+        Try
+            Return acao()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+    End Function
+
     <Fact>
     Public Sub ImprimeOSImprimeNaImpressoraDada()
         Ordem("30.05")
-        Dim texto = Impresso("Impressora OS 4", Sub() ImprimeOS("100", 10, "Trocar medidor", "Troca de Medidor", Pai(), False, "1", "uc", True, "Impressora OS 4"))
+        Sql("UPDATE medicao.medidor SET ultima_leitura_kwh = 4512.5 WHERE id = 3")
+        Dim texto = EmPortugues(Function() Impresso("Impressora OS 4", Sub() ImprimeOS("100", 10, "Trocar medidor", "Troca de Medidor", Pai(), False, "1", "uc", True, "Impressora OS 4")))
+        Assert.Contains("ultima_leitura_kwh = 4512,5 |", texto)
         Assert.StartsWith("Relatório os.rpt", texto)
         Assert.Contains("protocolo = 100 | sub_protocolo = 1 | zona = 001", texto)
         Assert.Contains("nome = Ana Souza | nome_proximo = Bruno Lima | nome_anterior = Carla Dias", texto)
@@ -236,7 +249,9 @@ Public Class OrdemServicoTest
     <Fact>
     Public Sub ImprimeOSAvisoCorteImprimeOuSaiSemFaturasESemUnidade()
         Ordem("30.12.01")
-        Dim texto = Impresso("Impressora Corte 4", Sub() ImprimeOS_Aviso_Corte("100", 10, "Corte", "", Pai(), False, "1", "uc", True, "Impressora Corte 4"))
+        Sql("UPDATE medicao.medidor SET ultima_leitura_kwh = 4512.5 WHERE id = 3")
+        Dim texto = EmPortugues(Function() Impresso("Impressora Corte 4", Sub() ImprimeOS_Aviso_Corte("100", 10, "Corte", "", Pai(), False, "1", "uc", True, "Impressora Corte 4")))
+        Assert.Contains("ultima_leitura_kwh = 4512,5 |", texto)
         Assert.StartsWith("Relatório os_aviso_corte.rpt", texto)
         Assert.Contains("nome = Ana Souza | nome_proximo = Bruno Lima", texto)
         Assert.Contains("pTitulo = Ordem de Serviço", texto)

@@ -108,8 +108,8 @@ Public Class TermosFichasTest
             "INSERT INTO almox.setor (id, descricao) VALUES (3, 'Obras d''Água')",
             "INSERT INTO almox.centro_custo (id, descricao) VALUES (4, 'Manutenção Rede')",
             "INSERT INTO almox.regional (id, descricao) VALUES (2, 'Regional Norte')",
-            "INSERT INTO almox.saida (id, protocolo, sub_protocolo, sequencia_os, id_setor, id_centro_custo, beneficiado, requisitante) VALUES (70, 123, 1, 2, 3, 4, 'Sítio Bom', 'Téo'), (71, 0, 0, 0, 3, 4, 'Sem Protocolo', ''), (72, 5, 0, 0, 3, 4, 'Sem Itens', '')",
-            "INSERT INTO almox.saida_det (id_saida, descricao, quantidade) VALUES (70, 'Poste', 2), (70, 'Cabo', 40), (71, 'Isolador', 6)")
+            "INSERT INTO almox.saida (id, protocolo, sub_protocolo, sequencia_os, id_setor, id_centro_custo, beneficiado, requisitante) VALUES (70, 123, 1, 2, 3, 4, 'Sítio Bom', 'Téo'), (71, 0, 0, 0, 3, 4, 'Sem Protocolo', ''), (72, 5, 0, 0, 3, 4, 'Sem Itens', ''), (73, 6, 0, 0, 9, 4, 'Sem Setor', '')",
+            "INSERT INTO almox.saida_det (id_saida, descricao, quantidade) VALUES (70, 'Poste', 2), (70, 'Cabo', 40), (71, 'Isolador', 6), (73, 'Fio', 1)")
         Dim texto = Janela(Sub() ImprimirRequisicaoMaterialAlmox(70, False, Pai(), 2, " - Obra 9"))
         Assert.StartsWith("Requisição de Materiais" & vbLf & "Relatório repRequisicao.rpt" & vbLf & "pProtocolo = 123-1/2", texto)
         Assert.Contains("| setor = Obras d'Água |", texto)
@@ -123,6 +123,7 @@ Public Class TermosFichasTest
         Assert.Contains("pProtocolo = " & vbLf, texto)
         Assert.Contains("descricao = Isolador", texto)
         Assert.Empty(Executar(Sub() ImprimirRequisicaoMaterialAlmox(72, False, Pai(), 2)))
+        Assert.Empty(Executar(Sub() ImprimirRequisicaoMaterialAlmox(73, False, Pai(), 2)))
     End Sub
 
     <Fact>
@@ -178,6 +179,12 @@ Public Class TermosFichasTest
         Assert.Contains("pTitulo = Termo de adesão para recebimento da fatura ou nota fiscal de energia elétrica e demais documentos por meio eletrônico. |", texto)
         Assert.Contains("Relatório rodape_retrato.rpt" & vbLf & "id = 1 |", texto)
         Assert.Equal("Sem registros para imprimir!", Unico(Sub() ImprimirTermoAdesaoRecebimentoDocumentoMeioEletronico(Pai(), "18", "91")))
+        Sql("UPDATE config SET valor = '' WHERE chave = 'email.Endereco'")
+        Try
+            Assert.Contains("uc_nome = Gil Digital | config_dominio = " & vbLf, Unico(Sub() ImprimirTermoAdesaoRecebimentoDocumentoMeioEletronico(Pai(), "17", "91")))
+        Finally
+            Sql("UPDATE config SET valor = 'contato@coop.example' WHERE chave = 'email.Endereco'")
+        End Try
     End Sub
 
     <Fact>

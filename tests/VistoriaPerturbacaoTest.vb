@@ -69,6 +69,7 @@ Public Class VistoriaPerturbacaoTest
     <Fact>
     Public Sub ConclusaoEncaminhamentoMostraOLaudoEOsEquipamentos()
         Dados()
+        Sql("INSERT INTO reclamacao_equipamento (protocolo, sub_protocolo, id_equipamento, descricao_equipamento) VALUES (900, 2, 72, 'Secador')")
         Dim texto = Unico(Sub() ImprimeConclusaoEncaminhamento(Pai(), "900", "1", "LAUDO"))
         Assert.Contains("id = 900 - 1 | solicitante = Maria Fonseca | endereco = Rua das Flores | bairro = Centro | cidade = Vila Nova | zlc = 12345678 | id_uc = 21 | rota = 7 | nome = Maria Fonseca", texto)
         Assert.Contains("procedente = 1 | historico_conclusao = Conserto aprovado", texto)
@@ -76,6 +77,7 @@ Public Class VistoriaPerturbacaoTest
         Assert.Contains("pTitulo = Laudo de Danos Elétricos", texto)
         Assert.Contains("Relatório rodape_retrato.rpt" & vbLf & "id = 1 | nome = Cooperativa de Eletrificação Exemplo", texto)
         Assert.Contains("id_equipamento = 71 | descricao_equipamento = Geladeira | defeito_informado = Não liga | marca = Frio", texto)
+        Assert.DoesNotContain("Secador", texto)
     End Sub
 
     <Fact>
