@@ -547,7 +547,7 @@ CREATE TABLE `reclamacao_equipamento` (
   `marca`                 VARCHAR(100) NULL,
   `modelo`                VARCHAR(100) NULL,
   `tipo_procedencia`      VARCHAR(50) NOT NULL DEFAULT '',
-  `valor_conserto`        DECIMAL(12,2) NOT NULL DEFAULT 0,
+  `valor_conserto`        DECIMAL(12,2) NULL,     -- NULL until the repair is valued
   `id_fornecedor`         INT NULL,
   `descricao_fornecedor`  VARCHAR(255) NULL,
   `data_encaminhamento`   DATE NULL,

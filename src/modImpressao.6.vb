@@ -158,9 +158,9 @@ Partial Public Module modImpressao
 
                 strSQL = strSQL + "descricao_fabricante   = '" & classPrincipal.ValidarCampo(rs.Fields("descricao_fabricante"), "") & "', "
                 strSQL = strSQL + "modelo                 = '" & classPrincipal.ValidarCampo(rs.Fields("modelo"), "") & "', "
-                strSQL = strSQL + "ultima_leitura_kwh     = '" & classPrincipal.ValidarCampo(rs.Fields("ultima_leitura_kwh"), "") & "', "
+                strSQL = strSQL + "ultima_leitura_kwh     = '" & classPrincipal.SetDoubleMySql(classPrincipal.ValidarCampo(rs.Fields("ultima_leitura_kwh"), "")) & "', "
                 strSQL = strSQL + "numero_digitos         = '" & classPrincipal.ValidarCampo(rs.Fields("numero_digitos"), "") & "', "
-                strSQL = strSQL + "const_kwh              = '" & classPrincipal.ValidarCampo(rs.Fields("const_kwh"), "") & "', "
+                strSQL = strSQL + "const_kwh              = '" & classPrincipal.SetDoubleMySql(classPrincipal.ValidarCampo(rs.Fields("const_kwh"), "")) & "', "
                 strSQL = strSQL + "descricao_tensao       = '" & classPrincipal.ValidarCampo(rs.Fields("descricao_tensao"), "") & "', "
                 strSQL = strSQL + "descricao_corrente     = '" & classPrincipal.ValidarCampo(rs.Fields("descricao_corrente"), "") & "', "
                 strSQL = strSQL + "descricao_tipo_medidor = '" & classPrincipal.ValidarCampo(rs.Fields("descricao_tipo_medidor"), "") & "', "

@@ -172,6 +172,9 @@ Public Class OrdemServicoTest
         Assert.Contains("modelo = Trifásico X", texto)
         Assert.Contains("pTitulo = Carga Instalada | psubTitulo = Protocolo - 100 - 1", texto)
         Assert.Contains("[Sub-relatório] Relatório Carga Instalada" & NL & "id = 1 | item = 1 | descricao = Chuveiro | quantidade = 2.00 | potencia = 5500.00 | potencia_total = 11000.00", texto)
+
+        Sql("UPDATE medicao.medidor SET ultima_leitura_kwh = 4512.5 WHERE id = 3")
+        Assert.Contains("ultima_leitura_kwh = 4512,5 |", EmPortugues(Function() Unico(Sub() ImprimeCargaInstalada("100", 10, "", "", Pai(), False, "1"))))
     End Sub
 
     <Fact>
