@@ -1,6 +1,6 @@
 Imports Relatorio.UI
 
-''' <summary>The routines of modImpressao.vb and modImpressao.10.vb: vehicles, contract, meter, associates, suspensions, ombudsman.</summary>
+''' <summary>The routines of modImpressao.vb and modImpressao.SociosSuspensoes.vb: vehicles, contract, meter, associates, suspensions, ombudsman.</summary>
 Public Class CadastroTest
     Private Shared Sub Movimentos()
         Sql("DELETE FROM veiculos.movto_veiculo", "DELETE FROM veiculos.movto_veiculo_os", "DELETE FROM veiculos.movto_veiculo_det",
