@@ -97,8 +97,8 @@ Partial Public Module modImpressao
         Dim cryRpt As New CrystalDecisions.CrystalReports.Engine.ReportDocument
         ' DADOS DA UC
         Dim rstUC As New Recordset
-        Dim rstVizinho_ProximaSQL As New Recordset
-        Dim rstVizinho_ProximoSQL As New Recordset
+        Dim rstVizinhoProximo As New Recordset
+        Dim rstVizinhoAnterior As New Recordset
         Dim lvLigacao As New ListView
         Dim contLigacao As Integer = 0
 
@@ -203,7 +203,7 @@ Partial Public Module modImpressao
 
                 If .RecordCount > 0 Then
 
-                    ' BUSCANDO UC ANTERIOR A ATUAL
+                    ' BUSCANDO UC PRÓXIMA À ATUAL
                     sSql = "SELECT u.sequencia, u.rota, u.nome, u.id, u.zlc, m.numero "
                     sSql &= "FROM " & pTabelaUc & " u LEFT JOIN " & classPrincipal.strBD_Medicao & ".medidor m ON (u.id_medidor = m.id) "
                     ' Sequence and route are joined unquoted, so both must hold numeric values. A
@@ -211,15 +211,15 @@ Partial Public Module modImpressao
                     sSql &= "WHERE u.sequencia > " & ValidarCampo(.Fields("sequencia"), "") & " AND u.rota = " & ValidarCampo(.Fields("rota"), "")
                     sSql &= " ORDER BY u.sequencia ASC LIMIT 1 "
 
-                    If Not classMySQL.Consultar(sSql, rstVizinho_ProximaSQL, True, True) Then MsgBox("Erro ao consultar a Unidade Consumidora anterior!", vbOKOnly + vbExclamation)
+                    If Not classMySQL.Consultar(sSql, rstVizinhoProximo, True, True) Then MsgBox("Erro ao consultar a Unidade Consumidora anterior!", vbOKOnly + vbExclamation)
 
-                    ' BUSCANDO UNIDADE POSTERIOR
+                    ' BUSCANDO UC ANTERIOR À ATUAL
                     sSql = "SELECT u.sequencia, u.rota, u.nome, u.id, u.zlc, m.numero "
                     sSql &= "FROM " & pTabelaUc & " u LEFT JOIN " & classPrincipal.strBD_Medicao & ".medidor m ON (u.id_medidor = m.id) "
                     sSql &= "WHERE u.sequencia < " & ValidarCampo(.Fields("sequencia"), "") & " AND u.rota = " & ValidarCampo(.Fields("rota"), "")
                     sSql &= " ORDER BY u.sequencia DESC LIMIT 1 "
 
-                    If Not classMySQL.Consultar(sSql, rstVizinho_ProximoSQL, True, True) Then MsgBox("Erro ao consultar a Unidade Consumidora posterior!", vbOKOnly + vbExclamation)
+                    If Not classMySQL.Consultar(sSql, rstVizinhoAnterior, True, True) Then MsgBox("Erro ao consultar a Unidade Consumidora posterior!", vbOKOnly + vbExclamation)
 
                     nomeMae_nomePai = ValidarCampo(.Fields("nome_mae"), "") & "  |  " & ValidarCampo(.Fields("nome_pai"), "") & " "
 
@@ -239,18 +239,18 @@ Partial Public Module modImpressao
 
                     ' With LIMIT 1 the count is 0 or 1. At the first or last unit of a route the
                     ' neighbour columns are left out, and they keep their '' defaults.
-                    If rstVizinho_ProximaSQL.RecordCount = 1 Then
-                        sSql &= " zlc_proximo     = '" & TextoSql(ValidarCampo(rstVizinho_ProximaSQL.Fields("zlc"), "")) & "', "
-                        sSql &= " iduc_proximo    = '" & TextoSql(ValidarCampo(rstVizinho_ProximaSQL.Fields("id"), "")) & "', "
-                        sSql &= " nome_proximo    = '" & TextoSql(ValidarCampo(rstVizinho_ProximaSQL.Fields("nome"), "")) & "', "
-                        sSql &= " medidor_proximo = '" & TextoSql(ValidarCampo(rstVizinho_ProximaSQL.Fields("numero"), "")) & "', "
+                    If rstVizinhoProximo.RecordCount = 1 Then
+                        sSql &= " zlc_proximo     = '" & TextoSql(ValidarCampo(rstVizinhoProximo.Fields("zlc"), "")) & "', "
+                        sSql &= " iduc_proximo    = '" & TextoSql(ValidarCampo(rstVizinhoProximo.Fields("id"), "")) & "', "
+                        sSql &= " nome_proximo    = '" & TextoSql(ValidarCampo(rstVizinhoProximo.Fields("nome"), "")) & "', "
+                        sSql &= " medidor_proximo = '" & TextoSql(ValidarCampo(rstVizinhoProximo.Fields("numero"), "")) & "', "
                     End If
 
-                    If rstVizinho_ProximoSQL.RecordCount = 1 Then
-                        sSql &= " zlc_anterior     = '" & TextoSql(ValidarCampo(rstVizinho_ProximoSQL.Fields("zlc"), "")) & "', "
-                        sSql &= " iduc_anterior    = '" & TextoSql(ValidarCampo(rstVizinho_ProximoSQL.Fields("id"), "")) & "', "
-                        sSql &= " nome_anterior    = '" & TextoSql(ValidarCampo(rstVizinho_ProximoSQL.Fields("nome"), "")) & "', "
-                        sSql &= " medidor_anterior = '" & TextoSql(ValidarCampo(rstVizinho_ProximoSQL.Fields("numero"), "")) & "', "
+                    If rstVizinhoAnterior.RecordCount = 1 Then
+                        sSql &= " zlc_anterior     = '" & TextoSql(ValidarCampo(rstVizinhoAnterior.Fields("zlc"), "")) & "', "
+                        sSql &= " iduc_anterior    = '" & TextoSql(ValidarCampo(rstVizinhoAnterior.Fields("id"), "")) & "', "
+                        sSql &= " nome_anterior    = '" & TextoSql(ValidarCampo(rstVizinhoAnterior.Fields("nome"), "")) & "', "
+                        sSql &= " medidor_anterior = '" & TextoSql(ValidarCampo(rstVizinhoAnterior.Fields("numero"), "")) & "', "
                     End If
 
                     sSql &= " id_consumidor  = '" & TextoSql(ValidarCampo(.Fields("id_consumidor"), "")) & "', "

@@ -143,8 +143,8 @@ Partial Public Module modImpressao
 
             Dim rptOs As New CrystalDecisions.CrystalReports.Engine.ReportDocument
             Dim rstOs As New ADODB.Recordset
+            Dim rstUcProximo As New ADODB.Recordset
             Dim rstUcAnterior As New ADODB.Recordset
-            Dim rstUcPosterior As New ADODB.Recordset
             Dim ltw As New ListView
             Dim tabHistorico As Integer = 0
 
@@ -303,9 +303,8 @@ Partial Public Module modImpressao
                     ' other unit table gets just its reference unit, which is always read from uc.
                     If pTabelaUc = "uc" Then
 
-                        ' Despite the recordset name, this reads the unit with the next higher
-                        ' sequence on the same route. Its values go into the *_proximo columns, so
-                        ' keep that pairing if either side is renamed.
+                        ' The unit with the next higher sequence on the same route fills the
+                        ' *_proximo columns.
                         strSQL = "SELECT u.sequencia, u.rota, u.nome, u.id, u.zlc, m.numero "
                         strSQL &= "FROM " & pTabelaUc & " u "
                         strSQL &= "LEFT JOIN " & classPrincipal.strBD_Medicao & ".medidor m ON (u.id_medidor = m.id) "
@@ -314,20 +313,19 @@ Partial Public Module modImpressao
                         strSQL &= "WHERE u.sequencia > " & classPrincipal.ValidarCampo(rstOs.Fields("sequencia"), "") & " And u.rota = " & classPrincipal.ValidarCampo(rstOs.Fields("rota"), "") & " "
                         strSQL &= "ORDER BY u.sequencia ASC LIMIT 1 "
 
-                        If Not classMySQL.Consultar(strSQL, rstUcAnterior) Then
+                        If Not classMySQL.Consultar(strSQL, rstUcProximo) Then
                             MsgBox("Erro ao consultar a Unidade Consumidora anterior!", MsgBoxStyle.Exclamation)
                         End If
 
-                        ' This reads the unit with the next lower sequence on the same route. It
-                        ' lands in rstUcPosterior and fills the *_anterior columns, the reverse of
-                        ' what the recordset name suggests.
+                        ' The unit with the next lower sequence on the same route fills the
+                        ' *_anterior columns.
                         strSQL = "SELECT u.sequencia, u.rota, u.nome, u.id, u.zlc, m.numero "
                         strSQL &= "FROM " & pTabelaUc & " u "
                         strSQL &= "LEFT JOIN " & classPrincipal.strBD_Medicao & ".medidor m ON (u.id_medidor = m.id) "
                         strSQL &= "WHERE u.sequencia < " & classPrincipal.ValidarCampo(rstOs.Fields("sequencia"), "") & " And u.rota = " & classPrincipal.ValidarCampo(rstOs.Fields("rota"), "") & " "
                         strSQL &= "ORDER BY u.sequencia DESC LIMIT 1 "
 
-                        If Not classMySQL.Consultar(strSQL, rstUcPosterior) Then
+                        If Not classMySQL.Consultar(strSQL, rstUcAnterior) Then
                             MsgBox("Erro ao consultar a Unidade Consumidora posterior!", MsgBoxStyle.Exclamation)
                         End If
 
@@ -339,7 +337,7 @@ Partial Public Module modImpressao
                         strSQL &= "LEFT JOIN " & classPrincipal.strBD_Medicao & ".medidor m ON (u.id_medidor = m.id) "
                         strSQL &= "WHERE u.id = " & classPrincipal.ValidarCampo(rstOs.Fields("id_uc_referencia"), "")
 
-                        If Not classMySQL.Consultar(strSQL, rstUcPosterior) Then
+                        If Not classMySQL.Consultar(strSQL, rstUcAnterior) Then
                             MsgBox("Erro ao consultar a Unidade Consumidora de Referencia!", MsgBoxStyle.Exclamation)
                         End If
                     End If
@@ -364,19 +362,19 @@ Partial Public Module modImpressao
                     If pTabelaUc = "uc" Then
                         ' Neighbour columns are filled only when exactly one row came back;
                         ' otherwise they keep the table's '' defaults.
-                        If rstUcAnterior.RecordCount = 1 Then
-                            strSQL += " zlc_proximo     = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcAnterior.Fields("zlc"), "")) & "', "
-                            strSQL += " iduc_proximo    = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcAnterior.Fields("id"), "")) & "', "
-                            strSQL += " nome_proximo    = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcAnterior.Fields("nome"), "")) & "', "
-                            strSQL += " medidor_proximo = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcAnterior.Fields("numero"), "")) & "', "
+                        If rstUcProximo.RecordCount = 1 Then
+                            strSQL += " zlc_proximo     = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcProximo.Fields("zlc"), "")) & "', "
+                            strSQL += " iduc_proximo    = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcProximo.Fields("id"), "")) & "', "
+                            strSQL += " nome_proximo    = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcProximo.Fields("nome"), "")) & "', "
+                            strSQL += " medidor_proximo = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcProximo.Fields("numero"), "")) & "', "
                         End If
                     End If
 
-                    If rstUcPosterior.RecordCount = 1 Then
-                        strSQL += " zlc_anterior     = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcPosterior.Fields("zlc"), "")) & "', "
-                        strSQL += " iduc_anterior    = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcPosterior.Fields("id"), "")) & "', "
-                        strSQL += " nome_anterior    = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcPosterior.Fields("nome"), "")) & "', "
-                        strSQL += " medidor_anterior = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcPosterior.Fields("numero"), "")) & "', "
+                    If rstUcAnterior.RecordCount = 1 Then
+                        strSQL += " zlc_anterior     = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcAnterior.Fields("zlc"), "")) & "', "
+                        strSQL += " iduc_anterior    = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcAnterior.Fields("id"), "")) & "', "
+                        strSQL += " nome_anterior    = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcAnterior.Fields("nome"), "")) & "', "
+                        strSQL += " medidor_anterior = '" & classPrincipal.SetStringMySql(classPrincipal.ValidarCampo(rstUcAnterior.Fields("numero"), "")) & "', "
                     End If
                     ' Every SET assignment ends with a comma except the last one (historico). Any
                     ' column added in between must keep that pattern or the INSERT will not parse.
