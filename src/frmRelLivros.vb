@@ -24,7 +24,6 @@ Public Class frmRelLivros
     Private Sub Imprimir()
         Dim strSQL As String = ""
         Dim rsTemp As Recordset = New Recordset()
-        Dim cryRpt As New CrystalDecisions.CrystalReports.Engine.ReportDocument
 
         Dim frmA As New Apoio.UI.frmAguarde
 

@@ -81,7 +81,6 @@ Partial Public Module modImpressao
         Dim rpt As New CrystalDecisions.CrystalReports.Engine.ReportDocument
         Dim sql As String = ""
         Dim rst As New ADODB.Recordset
-        Dim rstMedidor As New ADODB.Recordset
 
         sql = "SELECT CONCAT(co.protocolo, ' - ', co.protocolo_sub) as id, co.nome_solicitante as solicitante, uc.endereco, uc.bairro, uc.cidade, uc.zlc, uc.id as id_uc, uc.rota, c.nome, uc.numero, uc.complemento, af.motivo_procedencia, co.id as id_comunicacao, af.id_medidor_retirado"
         sql = sql & " FROM comunicacao co"
@@ -307,8 +306,6 @@ Partial Public Module modImpressao
 
     Public Sub ImprimeCroquiOSSelritra(protocolo As Double, sub_protocolo As Double, FormOrigem As Form, pFechaTela As Boolean)
         Dim rpt As New CrystalDecisions.CrystalReports.Engine.ReportDocument
-        Dim strSQL As String = ""
-        Dim rst As New ADODB.Recordset
 
         Dim idClassComercial As String = GetValorCampoTabela("id_class_comercial", "os", "id=" & protocolo & " and id_sub=" & sub_protocolo,,, "")
         Dim descrClassCom As String = GetValorCampoTabela("descr_class_comercial", "os", "id=" & protocolo & " and id_sub=" & sub_protocolo,,, "")

@@ -99,8 +99,6 @@ Partial Public Module modImpressao
         Dim rstUC As New Recordset
         Dim rstVizinhoProximo As New Recordset
         Dim rstVizinhoAnterior As New Recordset
-        Dim lvLigacao As New ListView
-        Dim contLigacao As Integer = 0
 
         ' TABELA TEMPORÁRIA PARA ARMAZENAR DADOS A SEREM IMPRESSOS
         classMySQL.Executar("DROP TEMPORARY TABLE IF EXISTS `temp_os_av_corte` ", True, True, 0)

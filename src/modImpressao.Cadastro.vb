@@ -262,7 +262,6 @@ Partial Public Module modImpressao
         Dim rs As New Recordset
         Dim rs2 As New Recordset
         Dim strProtocolo As String = ""
-        Dim sDescricaoSetor As String = ""
 
         sComando = "SELECT setor.descricao as sDescr,centro_custo.descricao as cDescr FROM " & classPrincipal.strBD_Almox & ".saida," & classPrincipal.strBD_Almox & ".setor," & classPrincipal.strBD_Almox & ".centro_custo WHERE saida.id=" & id & " AND setor.id=saida.id_setor  AND centro_custo.id=saida.id_centro_custo"
         If Not classMySQL.Consultar(sComando, rs, True, True) OrElse rs.RecordCount = 0 Then Exit Sub
@@ -390,7 +389,6 @@ Partial Public Module modImpressao
         Dim Rpt As New ReportDocument
         Dim sComando As String = ""
         Dim rs As New Recordset
-        Dim rsConsumidor As New Recordset
         ' The configuration value is passed to the report unchanged as pImprimirAnterior.
         Dim sImprimirAnterior As String = classPrincipal.GetConfig("atendimento.ImprimirAlteracaoCadastralAnterior", Nothing, "", "")
 

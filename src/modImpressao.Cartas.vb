@@ -11,10 +11,6 @@ Partial Public Module modImpressao
         Dim strSelect As String = ""
 
         Dim rstConsulta As New ADODB.Recordset
-        Dim rstDados As New ADODB.Recordset
-
-        Dim strEmailSac As String = GetConfig("email.sac", "", "", "")
-        Dim strTel0800 As String = GetConfig("empresa.0800", "", "", "")
 
         strSelect = " Select"
         ' CONCAT over numeric ids can yield a binary string, so converting to utf8 hands the
@@ -82,7 +78,6 @@ Partial Public Module modImpressao
         Dim strSelect As String = ""
 
         Dim rstConsulta As New ADODB.Recordset
-        Dim rstDados As New ADODB.Recordset
 
         Dim strEmailSac As String = GetConfig("email.sac", "", "", "")
         Dim strTel0800 As String = GetConfig("empresa.0800", "", "", "")
@@ -148,7 +143,6 @@ Partial Public Module modImpressao
         Dim strSelect As String = ""
 
         Dim rstConsulta As New ADODB.Recordset
-        Dim rstDados As New ADODB.Recordset
 
         Dim strEmailSac As String = GetConfig("email.sac", "", "", "")
         Dim strTel0800 As String = GetConfig("empresa.0800", "", "", "")
@@ -190,7 +184,6 @@ Partial Public Module modImpressao
         Dim strSelect As String = ""
 
         Dim rstConsulta As New ADODB.Recordset
-        Dim rstDados As New ADODB.Recordset
 
         Dim strEmailSac As String = GetConfig("email.sac", "", "", "")
         Dim strTel0800 As String = GetConfig("empresa.0800", "", "", "")
@@ -233,7 +226,6 @@ Partial Public Module modImpressao
         Dim strSelect As String = ""
 
         Dim rstConsulta As New ADODB.Recordset
-        Dim rstDados As New ADODB.Recordset
 
         Dim strEmailSac As String = GetConfig("email.sac", "", "", "")
         Dim strTel0800 As String = GetConfig("empresa.0800", "", "", "")
@@ -275,7 +267,6 @@ Partial Public Module modImpressao
         Dim strSelect As String = ""
 
         Dim rstConsulta As New ADODB.Recordset
-        Dim rstDados As New ADODB.Recordset
 
         Dim strTipoComunicacao As String = GetValorCampoTabela("id_class_comercial", "os", "id = " & LiteralSql(pProtocolo) & " AND id_sub = " & LiteralSql(pSubProtocolo), "", True, "")
         ' The fee is always looked up with code 20.06, whatever class the order has. The same

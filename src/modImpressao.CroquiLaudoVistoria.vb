@@ -315,7 +315,6 @@ Partial Public Module modImpressao
         Dim report As New CrystalDecisions.CrystalReports.Engine.ReportDocument
         Dim strSQL As String = ""
         Dim rs As New ADODB.Recordset
-        Dim rs_ As New ADODB.Recordset
 
         strSQL = "SELECT CONVERT(CONCAT(ld.protocolo, ' - ', ld.sub_protocolo) USING utf8) as id, ld.nome_solicitante as solicitante, uc.endereco, uc.bairro, uc.cidade, uc.zlc, uc.id as id_uc, uc.rota, c.nome, uc.numero, uc.complemento,"
         ' COALESCE makes a null procedente print as 0 instead of blank.
@@ -369,7 +368,6 @@ Partial Public Module modImpressao
         Dim report As New CrystalDecisions.CrystalReports.Engine.ReportDocument
         Dim strSQL As String = ""
         Dim rs As New ADODB.Recordset
-        Dim rs_ As New ADODB.Recordset
 
         strSQL = "Select "
         strSQL += "CONVERT(CONCAT(os.id, ' - ', os.id_sub) USING utf8) as protocolo_os, "
@@ -437,7 +435,6 @@ Partial Public Module modImpressao
         Dim report As New CrystalDecisions.CrystalReports.Engine.ReportDocument
         Dim strSQL As String = ""
         Dim rs As New ADODB.Recordset
-        Dim rs_ As New ADODB.Recordset
 
         strSQL = "Select "
         strSQL += "Convert(CONCAT(os.id, ' - ', os.id_sub) USING utf8) as protocolo_os, "

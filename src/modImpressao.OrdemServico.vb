@@ -145,8 +145,6 @@ Partial Public Module modImpressao
             Dim rstOs As New ADODB.Recordset
             Dim rstUcProximo As New ADODB.Recordset
             Dim rstUcAnterior As New ADODB.Recordset
-            Dim ltw As New ListView
-            Dim tabHistorico As Integer = 0
 
             classMySQL.Executar("DROP TEMPORARY TABLE IF EXISTS `temp_os` ")
 
