@@ -8,7 +8,7 @@ Public Class frmRelOcorrencia
     Private Sub Imprimir()
         Dim Cmd As String = ""
         Dim Rst As New ADODB.Recordset
-        Dim rptDoc As New CrystalDecisions.CrystalReports.Engine.ReportDocument
+        Dim rptDoc As CrystalDecisions.CrystalReports.Engine.ReportDocument
         Dim frmAguarde As New Apoio.UI.frmAguarde
 
         ' Both lists stay empty when the route table has no rows.
@@ -37,7 +37,7 @@ Public Class frmRelOcorrencia
 
                 ' The report must contain a subreport named "cab_retrato.rpt"; routes 3 to 7 give
                 ' the subtitle "Rota:3 até 7 ".
-                CType(rptDoc, CrystalDecisions.CrystalReports.Engine.ReportDocument).Subreports("cab_retrato.rpt").SetDataSource(Modulos.classPrincipal.GetCabecalhoRelatorio("Relatorio de Ocorrências", "Rota:" & cmbRotaInicio.Text & " até " & cmbRotaFim.Text & " ", ""))
+                rptDoc.Subreports("cab_retrato.rpt").SetDataSource(Modulos.classPrincipal.GetCabecalhoRelatorio("Relatorio de Ocorrências", "Rota:" & cmbRotaInicio.Text & " até " & cmbRotaFim.Text & " ", ""))
                 rptDoc.SetDataSource(Rst)
 
                 Dim frmRel As New Apoio.UI.frmRelatorio

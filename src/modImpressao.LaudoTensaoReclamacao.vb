@@ -254,9 +254,8 @@ Partial Public Module modImpressao
 
             With rs
 
-               ' 1 is the ADODB open state. A closed recordset skips the report and shows no
-               ' message.
-               If .State = 1 Then
+               ' A closed recordset skips the report and shows no message.
+               If .State = ADODB.ObjectStateEnum.adStateOpen Then
 
                   If .RecordCount > 0 Then
 
