@@ -8,15 +8,6 @@ Imports CrystalDecisions.ReportSource
 Partial Public Module modImpressao
 
     ''' <summary>
-    ''' Makes a value fit inside a single-quoted MySQL literal by doubling backslashes and single
-    ''' quotes, so "O'Brien\x" becomes "O''Brien\\x". Use it only for quoted values; numbers are
-    ''' joined into the SQL without it.
-    ''' </summary>
-    Private Function EscaparSqlImpressao(ByVal pValor As String) As String
-        Return Replace(Replace(pValor, "\", "\\"), "'", "''")
-    End Function
-
-    ''' <summary>
     ''' Shows the service-order sketch in a viewer that does not block, owned by pFormOrigem. pIdUc
     ''' above zero replaces the unit taken from the order. pTabelaUc names the table the unit row is
     ''' read from.
@@ -48,7 +39,7 @@ Partial Public Module modImpressao
                 strSql = "SELECT `id`, `id_uc`, `id_consumidor`, `id_reclamante`, `id_sub`, " & _
                                 "`id_class_comercial`, `descr_class_comercial`   " & _
                          "FROM `os`  " & _
-                         "WHERE `id` = '" & EscaparSqlImpressao(pProtocolo) & "'  " & _
+                         "WHERE `id` = '" & EscaparTextoSQL(pProtocolo) & "'  " & _
                          "  AND `id_sub` = " & pIdSubProtocolo & " "
 
                 ' When the query fails or returns no row, bolTemRPT stays False and no viewer
@@ -253,12 +244,12 @@ Partial Public Module modImpressao
         ' origin type. If any is missing, the user sees "Sem registros para imprimir!".
         strSQL &= " INNER JOIN uc ON (ld.id_uc = uc.id) "
         strSQL &= " INNER JOIN consumidor c ON (uc.id_consumidor = c.id) "
-        strSQL &= " INNER JOIN comunicacao co ON (co.protocolo = ld.protocolo and co.protocolo_sub = ld.sub_protocolo and co.id_origem = ld.id and co.tipo_origem = '" & EscaparSqlImpressao(pTipoOrigem) & "')"
+        strSQL &= " INNER JOIN comunicacao co ON (co.protocolo = ld.protocolo and co.protocolo_sub = ld.sub_protocolo and co.id_origem = ld.id and co.tipo_origem = '" & EscaparTextoSQL(pTipoOrigem) & "')"
         ' This is a left join, so a report with no closing record still prints, with a null
         ' history.
         strSQL &= " LEFT JOIN os_conclusao os ON (ld.protocolo = os.id AND ld.sub_protocolo = os.id_sub)"
-        strSQL &= " WHERE ld.protocolo = '" & EscaparSqlImpressao(pProtocolo) & "'"
-        strSQL &= " AND ld.sub_protocolo = '" & EscaparSqlImpressao(pSubProtocolo) & "'"
+        strSQL &= " WHERE ld.protocolo = '" & EscaparTextoSQL(pProtocolo) & "'"
+        strSQL &= " AND ld.sub_protocolo = '" & EscaparTextoSQL(pSubProtocolo) & "'"
         ' LIMIT 1 keeps a single row even when several communications match.
         strSQL &= " LIMIT 1"
 
@@ -283,8 +274,8 @@ Partial Public Module modImpressao
                 ' equipment subreport is left without data and the report is still shown.
                 strSQL = "SELECT id_equipamento, descricao_equipamento, descricao AS defeito_informado, marca, modelo, tipo_procedencia, valor_conserto, id_fornecedor, descricao_fornecedor "
                 strSQL &= "FROM reclamacao_equipamento "
-                strSQL &= "WHERE protocolo = '" & EscaparSqlImpressao(pProtocolo) & "' "
-                strSQL &= "AND sub_protocolo = '" & EscaparSqlImpressao(pSubProtocolo) & "' "
+                strSQL &= "WHERE protocolo = '" & EscaparTextoSQL(pProtocolo) & "' "
+                strSQL &= "AND sub_protocolo = '" & EscaparTextoSQL(pSubProtocolo) & "' "
 
                 If classMySQL.Consultar(strSQL, rs_, True, True) Then report.Subreports("repEquipamentos").SetDataSource(rs_) : rs_.Close()
 
@@ -323,13 +314,13 @@ Partial Public Module modImpressao
         strSQL &= " FROM analise_perturbacao ld"
         strSQL &= " INNER JOIN uc ON (ld.id_uc = uc.id) "
         strSQL &= " INNER JOIN consumidor c ON (uc.id_consumidor = c.id) "
-        strSQL &= " INNER JOIN comunicacao co ON (co.protocolo = ld.protocolo and co.protocolo_sub = ld.sub_protocolo and co.id_origem = ld.id and co.tipo_origem = '" & EscaparSqlImpressao(pTipoOrigem) & "')"
+        strSQL &= " INNER JOIN comunicacao co ON (co.protocolo = ld.protocolo and co.protocolo_sub = ld.sub_protocolo and co.id_origem = ld.id and co.tipo_origem = '" & EscaparTextoSQL(pTipoOrigem) & "')"
         ' The left join to os lets the report print without an order. In that case data_ocorrencia
         ' is null.
         strSQL &= " LEFT JOIN os ON (ld.protocolo = os.id AND ld.sub_protocolo = os.id_sub)"
-        strSQL &= " WHERE ld.protocolo = '" & EscaparSqlImpressao(pProtocolo) & "'"
+        strSQL &= " WHERE ld.protocolo = '" & EscaparTextoSQL(pProtocolo) & "'"
         ' There is no LIMIT here, so every matching communication row becomes a row in the report.
-        strSQL &= " AND ld.sub_protocolo = '" & EscaparSqlImpressao(pSubProtocolo) & "'"
+        strSQL &= " AND ld.sub_protocolo = '" & EscaparTextoSQL(pSubProtocolo) & "'"
 
         If classMySQL.Consultar(strSQL, rs, True, True) Then
             If rs.RecordCount > 0 Then
@@ -392,11 +383,11 @@ Partial Public Module modImpressao
         strSQL += "ap.descricao_servico as servico_ap, "
         ' The caller's equipment text is embedded as a constant column, so the layout can show it
         ' as if it came from the database.
-        strSQL += "ap.observacao_analise as observacao_ap, '" & EscaparSqlImpressao(equipamento_vuc) & "' as id_nome_equipamento_vuc "
+        strSQL += "ap.observacao_analise as observacao_ap, '" & EscaparTextoSQL(equipamento_vuc) & "' as id_nome_equipamento_vuc "
         ' The join to os uses the protocol only, so each order sub-number under that protocol
         ' yields its own row.
         strSQL += "From analise_perturbacao As ap inner Join os On ap.protocolo = os.id "
-        strSQL += "WHERE ap.protocolo = '" & EscaparSqlImpressao(pProtocolo) & "' And ap.sub_protocolo = '" & EscaparSqlImpressao(pSubProtocolo) & "'"
+        strSQL += "WHERE ap.protocolo = '" & EscaparTextoSQL(pProtocolo) & "' And ap.sub_protocolo = '" & EscaparTextoSQL(pSubProtocolo) & "'"
 
         If classMySQL.Consultar(strSQL, rs, True, True) Then
             If rs.RecordCount > 0 Then
@@ -477,7 +468,7 @@ Partial Public Module modImpressao
         ' and equipment.
         strSQL += "INNER JOIN analise_perturbacao AS ap ON vuc.protocolo = ap.protocolo "
         strSQL += "INNER JOIN os ON ap.protocolo = os.id "
-        strSQL += "WHERE ap.protocolo = '" & EscaparSqlImpressao(pProtocolo) & "' And ap.sub_protocolo = '" & EscaparSqlImpressao(pSubProtocolo) & "' And vuc.id_equipamento = '" & EscaparSqlImpressao(id_equipamento) & "'"
+        strSQL += "WHERE ap.protocolo = '" & EscaparTextoSQL(pProtocolo) & "' And ap.sub_protocolo = '" & EscaparTextoSQL(pSubProtocolo) & "' And vuc.id_equipamento = '" & EscaparTextoSQL(id_equipamento) & "'"
 
 
         If classMySQL.Consultar(strSQL, rs, True, True) Then

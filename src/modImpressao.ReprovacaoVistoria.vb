@@ -93,15 +93,15 @@ Partial Public Module modImpressao
             If Consultar(SQL, rs, True, True) Then
                 If rs.RecordCount > 0 Then
                     SQL = "INSERT INTO temp_os SET "
-                    SQL &= "protocolo              = '" & EscaparTextoSqlReprovacao(pProtocolo) & "', "
-                    SQL &= "sub_protocolo          = '" & EscaparTextoSqlReprovacao(pIdSubProtocolo) & "', "
+                    SQL &= "protocolo              = '" & EscaparTextoSQL(pProtocolo) & "', "
+                    SQL &= "sub_protocolo          = '" & EscaparTextoSQL(pIdSubProtocolo) & "', "
                     ' The zlc code is cut into three parts: the first 3 characters, characters 4-5
                     ' and the last 6. For example, "00101000123" gives zona "001", livro "01" and
                     ' conta "000123". A shorter code gives shorter or empty parts, and a null zlc
                     ' gives empty ones.
-                    SQL &= "zona                   = '" & EscaparTextoSqlReprovacao(Left(rs.Fields("zlc").Value.ToString, 3)) & "', "
-                    SQL &= "livro                  = '" & EscaparTextoSqlReprovacao(Mid(rs.Fields("zlc").Value.ToString, 4, 2)) & "', "
-                    SQL &= "conta                  = '" & EscaparTextoSqlReprovacao(Right(rs.Fields("zlc").Value.ToString, 6)) & "', "
+                    SQL &= "zona                   = '" & EscaparTextoSQL(Left(rs.Fields("zlc").Value.ToString, 3)) & "', "
+                    SQL &= "livro                  = '" & EscaparTextoSQL(Mid(rs.Fields("zlc").Value.ToString, 4, 2)) & "', "
+                    SQL &= "conta                  = '" & EscaparTextoSQL(Right(rs.Fields("zlc").Value.ToString, 6)) & "', "
                     SQL &= "zlc                    = '" & CampoSqlReprovacao(rs.Fields("zlc")) & "', "
                     SQL &= "rota                   = '" & CampoSqlReprovacao(rs.Fields("rota")) & "', "
                     SQL &= "id_consumidor          = '" & CampoSqlReprovacao(rs.Fields("id_consumidor")) & "', "
@@ -121,12 +121,12 @@ Partial Public Module modImpressao
                     SQL &= "fase                   = '" & CampoSqlReprovacao(rs.Fields("tipo_fase")) & "', "
                     SQL &= "faselig                = '" & CampoSqlReprovacao(rs.Fields("fase_ligacao")) & "', "
                     SQL &= "atividade              = '" & CampoSqlReprovacao(rs.Fields("classe")) & "', "
-                    SQL &= "servsolv               = '" & EscaparTextoSqlReprovacao(pServSolicitado) & "', "
-                    SQL &= "descr_serv             = '" & EscaparTextoSqlReprovacao(pDescricao) & "', "
+                    SQL &= "servsolv               = '" & EscaparTextoSQL(pServSolicitado) & "', "
+                    SQL &= "descr_serv             = '" & EscaparTextoSQL(pDescricao) & "', "
                     ' Priority is always NORMAL and padrao is always empty on this notice.
                     SQL &= "prioridade             = 'NORMAL', "
                     SQL &= "zona_serv              = '" & CampoSqlReprovacao(rs.Fields("regiao")) & "', "
-                    SQL &= "atendente              = '" & EscaparTextoSqlReprovacao(UCase(usuario.login)) & "', "
+                    SQL &= "atendente              = '" & EscaparTextoSQL(UCase(usuario.login)) & "', "
                     SQL &= "data_soli              = '" & BuscarDataAtual(2) & "', "
                     SQL &= "hor_soli               = '" & BuscarHoraAtual() & "', "
                     SQL &= "nome_soli              = '" & CampoSqlReprovacao(rs.Fields("nome")) & "', "
@@ -172,7 +172,7 @@ Partial Public Module modImpressao
                             ' WHERE. This keeps every active reason in the list and marks with X
                             ' only those recorded for this protocol. Moving them to WHERE would
                             ' drop the unmarked reasons from the notice.
-                            SQL &= "LEFT JOIN `os_reprovacao_motivo` ON `motivo_reprovacao`.`id` = `os_reprovacao_motivo`.`id_motivo` AND `os_reprovacao_motivo`.`protocolo` = '" & EscaparTextoSqlReprovacao(pProtocolo) & "' AND `os_reprovacao_motivo`.`sub_protocolo` = '" & EscaparTextoSqlReprovacao(pIdSubProtocolo) & "' "
+                            SQL &= "LEFT JOIN `os_reprovacao_motivo` ON `motivo_reprovacao`.`id` = `os_reprovacao_motivo`.`id_motivo` AND `os_reprovacao_motivo`.`protocolo` = '" & EscaparTextoSQL(pProtocolo) & "' AND `os_reprovacao_motivo`.`sub_protocolo` = '" & EscaparTextoSQL(pIdSubProtocolo) & "' "
                             SQL &= "WHERE `ativo` "
                             ' 'Outros' is left out of the printed list of reasons.
                             SQL &= "AND `descricao` <> 'Outros' "
@@ -224,22 +224,12 @@ Partial Public Module modImpressao
         End If
     End Sub
 
-    Private Function EscaparTextoSqlReprovacao(ByVal pTexto As String) As String
-        ' Nothing is returned unchanged. When it is joined into the SQL text with &, it becomes an
-        ' empty string.
-        If pTexto Is Nothing Then Return pTexto
-        ' Backslashes are doubled because MySQL reads them as escapes inside quoted literals.
-        ' Quotes are doubled so the value cannot end the literal. For example, O'Neil becomes
-        ' O''Neil and C:\a becomes C:\\a.
-        Return pTexto.Replace("\", "\\").Replace("'", "''")
-    End Function
-
     ''' <summary>
     ''' Every column copied from the unit query goes through the same escaping before it is placed
     ''' between quotes.
     ''' </summary>
     Private Function CampoSqlReprovacao(ByVal pCampo As Field) As String
-        Return EscaparTextoSqlReprovacao(Convert.ToString(ValidarCampo(pCampo, "")))
+        Return EscaparTextoSQL(Convert.ToString(ValidarCampo(pCampo, "")))
     End Function
 
 
