@@ -1,11 +1,9 @@
 Imports Apoio
-Imports Apoio.Auxiliar
 Imports System.Windows.Forms
 Imports CrystalDecisions.Shared
 Imports CrystalDecisions.CrystalReports.Engine
 Imports ADODB
 Imports Apoio.UI
-Imports Apoio.TypeDef
 Imports Modulos
 
 Partial Public Module modImpressao

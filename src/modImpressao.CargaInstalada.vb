@@ -5,12 +5,8 @@ Imports CrystalDecisions.ReportSource
 Imports CrystalDecisions.Shared
 Imports ADODB
 Imports System
-Imports System.Data.SqlClient
-Imports System.Drawing.Printing
 Imports Modulos.classPrincipal
 Imports Modulos.classMySQL
-Imports System.Data.OleDb
-Imports System.Runtime.InteropServices
 Imports System.Drawing
 
 Partial Public Module modImpressao
