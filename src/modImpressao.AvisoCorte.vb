@@ -41,7 +41,6 @@ Partial Public Module modImpressao
         Dim data_os As DateTime = GetDataHoraMySQL()
         Dim atendente As String = ""
         Dim nome_relatorio As String = ""
-        Dim sequencia As String = ""
         Dim nomeMae_nomePai As String = ""
 
         sSql = "SELECT id_class_comercial, id_usuario, sequencia_os, id_consumidor, id_uc, id_reclamante, solicitante, tipo_fase, data, descricao_motivo "

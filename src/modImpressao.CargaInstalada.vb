@@ -15,10 +15,8 @@ Partial Public Module modImpressao
     Public Sub ImprimeCargaInstalada(pProtocolo As String, pIdUc As Integer, pDescricao As String, pServSolicitado As String, pFormOrigem As Form, pFechaTela As Boolean, pIdSubProtocolo As String, Optional pTabelaConsumidor As String = "", Optional pTabelaUc As String = "uc")
 
         Dim strSQL As String
-        Dim ssuSQL As String
-        Dim id_class_comercial As String = GetValorCampoTabela("id_class_comercial", "os", "id = " & pProtocolo & " AND id_sub = " & pIdSubProtocolo, "")
         Dim rs As ADODB.Recordset
-        Dim rsP As ADODB.Recordset
+        Dim rsCarga As ADODB.Recordset
 
         Dim id_usuario As String = ""
         Dim nome_atendente As String = ""
@@ -45,11 +43,9 @@ Partial Public Module modImpressao
         Dim tabelaTemp As String = ""
 
         rs = New Recordset
-        rsP = New Recordset
+        rsCarga = New Recordset
 
-        ssuSQL = "DROP TEMPORARY TABLE IF EXISTS `temp_os` "
-
-        Executar(ssuSQL)
+        Executar("DROP TEMPORARY TABLE IF EXISTS `temp_os` ")
 
         tabelaTemp = "CREATE TEMPORARY TABLE IF NOT EXISTS `temp_os` ( "
 
@@ -170,13 +166,13 @@ Partial Public Module modImpressao
                 strSQL = strSQL & "FROM temp_os "
 
                 If pTabelaUc = "uc" Then
-                    classMySQL.Consultar("SELECT `carga_det`.* FROM `carga`, `carga_det` WHERE `carga`.`id` = `carga_det`.`id` AND `carga`.`id_uc` = " & CodUc, rsP)
+                    classMySQL.Consultar("SELECT `carga_det`.* FROM `carga`, `carga_det` WHERE `carga`.`id` = `carga_det`.`id` AND `carga`.`id_uc` = " & CodUc, rsCarga)
                 Else
 
                     If UCase(pTabelaConsumidor) = "CONSUMIDOR" Then
-                        classMySQL.Consultar("SELECT `carga_det`.* FROM `carga`, `carga_det` WHERE `carga`.`id` = `carga_det`.`id` AND `carga`.`id_consumidor` = " & CodConsumidor, rsP)
+                        classMySQL.Consultar("SELECT `carga_det`.* FROM `carga`, `carga_det` WHERE `carga`.`id` = `carga_det`.`id` AND `carga`.`id_consumidor` = " & CodConsumidor, rsCarga)
                     Else
-                        classMySQL.Consultar("SELECT `carga_det`.* FROM `carga`, `carga_det` WHERE `carga`.`id` = `carga_det`.`id` AND `carga`.`id_reclamante` = " & CodReclamante, rsP)
+                        classMySQL.Consultar("SELECT `carga_det`.* FROM `carga`, `carga_det` WHERE `carga`.`id` = `carga_det`.`id` AND `carga`.`id_reclamante` = " & CodReclamante, rsCarga)
                     End If
 
                 End If
@@ -198,19 +194,19 @@ Partial Public Module modImpressao
 
                         rel.SetDataSource(rs)
 
-                        If rsP.RecordCount = 0 Then
-                            rsP.AddNew()
-                            rsP.Fields(0).Value = 0
-                            rsP.Fields(1).Value = 0
-                            rsP.Fields(2).Value = ""
-                            rsP.Fields(3).Value = 0
-                            rsP.Fields(4).Value = 0
-                            rsP.Fields(5).Value = 0
-                            rsP.Update()
+                        If rsCarga.RecordCount = 0 Then
+                            rsCarga.AddNew()
+                            rsCarga.Fields(0).Value = 0
+                            rsCarga.Fields(1).Value = 0
+                            rsCarga.Fields(2).Value = ""
+                            rsCarga.Fields(3).Value = 0
+                            rsCarga.Fields(4).Value = 0
+                            rsCarga.Fields(5).Value = 0
+                            rsCarga.Update()
 
                         End If
 
-                        rel.Subreports("Carga Instalada").SetDataSource(rsP)
+                        rel.Subreports("Carga Instalada").SetDataSource(rsCarga)
 
                         Dim rst2 As Recordset = New Recordset
 

@@ -37,39 +37,39 @@ Partial Public Module modImpressao
       '========================================================================================
       Dim rs As New ADODB.Recordset
       Dim rs_item As New ADODB.Recordset
-      Dim lstrName As String = ""
+      Dim lstrSqlCabecalho As String = ""
 
       Dim lstrSql As String = "select * from laudo_tensao_det " &
                               "where id_laudo=" & pNumeroLaudo
 
       'Cabeçalho relatório
-      lstrName = "SELECT "
-      lstrName &= " id,"
-      lstrName &= " protocolo,"
-      lstrName &= " protocolo_sub,"
-      lstrName &= " nome_uc,"
+      lstrSqlCabecalho = "SELECT "
+      lstrSqlCabecalho &= " id,"
+      lstrSqlCabecalho &= " protocolo,"
+      lstrSqlCabecalho &= " protocolo_sub,"
+      lstrSqlCabecalho &= " nome_uc,"
       ' Each uc column has its own subquery, so a report with no matching uc row prints NULL for
       ' address, district, city and zlc.
-      lstrName &= " (SELECT endereco FROM uc WHERE uc.id=laudo_tensao.id_uc) AS endereco,"
-      lstrName &= " (SELECT bairro FROM uc WHERE uc.id=laudo_tensao.id_uc)   AS bairro,"
-      lstrName &= " (SELECT cidade FROM uc WHERE uc.id=laudo_tensao.id_uc)   AS municipio,"
-      lstrName &= " id_uc,"
-      lstrName &= " (SELECT zlc FROM uc WHERE uc.id=laudo_tensao.id_uc)      AS zlc,"
-      lstrName &= " data_inicial,"
-      lstrName &= " data_final,"
-      lstrName &= " leitura,"
-      lstrName &= " intervalo,"
-      lstrName &= " procedente,"
-      lstrName &= " tipo,"
-      lstrName &= " nome_colaborador,"
-      lstrName &= " observacao as obs"
-      lstrName &= " FROM laudo_tensao"
+      lstrSqlCabecalho &= " (SELECT endereco FROM uc WHERE uc.id=laudo_tensao.id_uc) AS endereco,"
+      lstrSqlCabecalho &= " (SELECT bairro FROM uc WHERE uc.id=laudo_tensao.id_uc)   AS bairro,"
+      lstrSqlCabecalho &= " (SELECT cidade FROM uc WHERE uc.id=laudo_tensao.id_uc)   AS municipio,"
+      lstrSqlCabecalho &= " id_uc,"
+      lstrSqlCabecalho &= " (SELECT zlc FROM uc WHERE uc.id=laudo_tensao.id_uc)      AS zlc,"
+      lstrSqlCabecalho &= " data_inicial,"
+      lstrSqlCabecalho &= " data_final,"
+      lstrSqlCabecalho &= " leitura,"
+      lstrSqlCabecalho &= " intervalo,"
+      lstrSqlCabecalho &= " procedente,"
+      lstrSqlCabecalho &= " tipo,"
+      lstrSqlCabecalho &= " nome_colaborador,"
+      lstrSqlCabecalho &= " observacao as obs"
+      lstrSqlCabecalho &= " FROM laudo_tensao"
 
-      lstrName &= " WHERE protocolo = " & pProtocolo & " "
-      lstrName &= " AND protocolo_sub = " & pSubProtocolo & " "
+      lstrSqlCabecalho &= " WHERE protocolo = " & pProtocolo & " "
+      lstrSqlCabecalho &= " AND protocolo_sub = " & pSubProtocolo & " "
 
       ' Executo os comandos
-      If Modulos.classMySQL.Consultar(lstrName, rs) Then
+      If Modulos.classMySQL.Consultar(lstrSqlCabecalho, rs) Then
 
          With rs
 

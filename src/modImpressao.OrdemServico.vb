@@ -19,7 +19,7 @@ Partial Public Module modImpressao
         Dim strSQL As String = ""
         Dim rst As New ADODB.Recordset
         Dim pTabConsumidor As String = ""
-        Dim pClassComerccial As String = ""
+        Dim pClassComercial As String = ""
         Dim pUsuario As String = ""
         Dim pSeqOs As String = ""
         Dim pCodConsumidor As Integer = 0
@@ -61,7 +61,7 @@ Partial Public Module modImpressao
         classMySQL.Consultar(strSQL, rst)
 
         If rst.RecordCount > 0 Then
-            pClassComerccial = classPrincipal.ValidarCampo(rst.Fields("id_class_comercial"), "")
+            pClassComercial = classPrincipal.ValidarCampo(rst.Fields("id_class_comercial"), "")
             pUsuario = classPrincipal.ValidarCampo(rst.Fields("id_usuario"), "")
             pSeqOs = classPrincipal.ValidarCampo(rst.Fields("sequencia_os"), "")
             pCodConsumidor = classPrincipal.ValidarCampo(rst.Fields("id_consumidor"), 0)
@@ -91,11 +91,11 @@ Partial Public Module modImpressao
 
             ' For class 30.08 the caller's description is replaced by the stored reason. For 30.10
             ' the reason is appended instead, so "X" becomes "X - reason".
-            If pClassComerccial = "30.08" Then
+            If pClassComercial = "30.08" Then
                 pDescricao = rst.Fields("descricao_motivo").Value.ToString
             End If
 
-            If pClassComerccial = "30.10" Then
+            If pClassComercial = "30.10" Then
                 pDescricao &= " - " & rst.Fields("descricao_motivo").Value.ToString
             End If
 
@@ -110,7 +110,7 @@ Partial Public Module modImpressao
 
         ' Class 30.01 always uses its own fixed layout and reloads the attendant name from
         ' pUsuario. Every other class takes the configured default layout.
-        If pClassComerccial = "30.01" Then
+        If pClassComercial = "30.01" Then
             pRelatorio = "MovCad_PRITAVEX.rpt"
             pNomeUsuario = classPrincipal.GetValorCampoTabela("nome", "nss.usuarios", "id = " & pUsuario)
         Else
@@ -119,8 +119,8 @@ Partial Public Module modImpressao
 
         ' Classes 30.13.xx whose last two digits are 23 to 28 switch to the works layout. For
         ' example, "30.13.25" ends in 25 and is in range, while "30.13.29" is not.
-        If Left(pClassComerccial, 5) = "30.13" Then
-            If Convert.ToSingle(Microsoft.VisualBasic.Right(pClassComerccial, 2)) >= 23 And Convert.ToSingle(Microsoft.VisualBasic.Right(pClassComerccial, 2)) <= 28 Then
+        If Left(pClassComercial, 5) = "30.13" Then
+            If Convert.ToSingle(Microsoft.VisualBasic.Right(pClassComercial, 2)) >= 23 And Convert.ToSingle(Microsoft.VisualBasic.Right(pClassComercial, 2)) <= 28 Then
                 pRelatorio = classPrincipal.GetConfig("sistema.rpt.os_obras", "")
             End If
         End If
@@ -131,11 +131,11 @@ Partial Public Module modImpressao
         Else
             ' For 30.12.06 the disconnection date is read from this sub-order itself. For 30.12.08
             ' it is read from the order whose id_sub_parent equals this sub-protocol.
-            If pClassComerccial = "30.12.06" Then
+            If pClassComercial = "30.12.06" Then
                 pDataDesligamento = classPrincipal.GetValorCampoTabela("data_desligamento", _
                                                "os", _
                                                "id = '" & classPrincipal.SetStringMySql(pProtocolo) & "' AND id_sub = '" & classPrincipal.SetStringMySql(pIdSubProtocolo) & "'")
-            ElseIf pClassComerccial = "30.12.08" Then
+            ElseIf pClassComercial = "30.12.08" Then
                 pDataDesligamento = classPrincipal.GetValorCampoTabela("data_desligamento", _
                                                "os", _
                                                "id = '" & classPrincipal.SetStringMySql(pProtocolo) & "' AND id_sub_parent = '" & classPrincipal.SetStringMySql(pIdSubProtocolo) & "'")
@@ -474,7 +474,7 @@ Partial Public Module modImpressao
 
                             ' Installed load is printed only when the config flag is on, the class
                             ' is not 30.01, and the layout has a subreport with this exact name.
-                            If pImprimeCargaInstalada And pClassComerccial <> "30.01" Then
+                            If pImprimeCargaInstalada And pClassComercial <> "30.01" Then
                                 If Not rptOs.Subreports.Item("Carga Instalada") Is Nothing Then
                                     Dim rstCarga As New ADODB.Recordset
 
@@ -511,7 +511,7 @@ Partial Public Module modImpressao
 
                             ' Class 30.01 uses the portrait header and company parameters; every
                             ' other class uses the landscape header and order parameters.
-                            If pClassComerccial = "30.01" Then
+                            If pClassComercial = "30.01" Then
                                 ' The title falls back to "Ordem de Serviço" when no service was
                                 ' given. The subtitle looks like "Protocolo: 123-1 / Sequencial
                                 ' OS: 45 / Matrícula: 9".
@@ -542,7 +542,7 @@ Partial Public Module modImpressao
                                 rptOs.SetParameterValue("pIdUc", pIdUc)
                                 rptOs.SetParameterValue("pDataDesligamento", pDataDesligamento)
                                 rptOs.SetParameterValue("pTipoFase", IIf(pTipoFase = "", "-", pTipoFase))
-                                rptOs.SetParameterValue("pClassComercial", pClassComerccial)
+                                rptOs.SetParameterValue("pClassComercial", pClassComercial)
 
                                 ' The due date is passed only when the chosen layout is the
                                 ' configured default one.
@@ -550,8 +550,8 @@ Partial Public Module modImpressao
                                     rptOs.SetParameterValue("pDataLimite", pDataLimite)
                                 End If
 
-                                If Left(pClassComerccial, 5) = "30.13" Then
-                                    If Convert.ToSingle(Microsoft.VisualBasic.Right(pClassComerccial, 2)) >= 23 And Convert.ToSingle(Microsoft.VisualBasic.Right(pClassComerccial, 2)) <= 28 Then
+                                If Left(pClassComercial, 5) = "30.13" Then
+                                    If Convert.ToSingle(Microsoft.VisualBasic.Right(pClassComercial, 2)) >= 23 And Convert.ToSingle(Microsoft.VisualBasic.Right(pClassComercial, 2)) <= 28 Then
                                         rptOs.SetParameterValue("pNomeEmpresa", classPrincipal.strNomeEmpresa)
                                     End If
                                 End If
