@@ -52,8 +52,6 @@ Public Class CachedrelDetalhamento
     Public Overridable Function GetCustomizedCacheKey(ByVal request As CrystalDecisions.[Shared].RequestContext) As String Implements CrystalDecisions.ReportSource.ICachedReport.GetCustomizedCacheKey
         'The default cache Key is produced internally 
         'when this function returns null or empty string.
-        Dim key As String
-        key = Nothing
-        Return key
+        Return Nothing
     End Function
 End Class
