@@ -266,9 +266,9 @@ Partial Public Module modImpressao
 
         ' The sector, cost-centre and storekeeper names are embedded as SQL literals. Backslashes
         ' and single quotes are doubled, so O'Brien becomes O''Brien.
-        sComando = "SELECT `id`, protocolo,sub_protocolo,sequencia_os,`data_requisicao`, `almox`, `natureza`, '" & Replace(Replace(rs.Fields("sDescr").Value & "", "\", "\\"), "'", "''") & "' AS `setor`, `id_orcamento`, `ordem`, `subordem`," & _
-                        " `conta_deb`, '" & Replace(Replace(rs.Fields("cDescr").Value & "", "\", "\\"), "'", "''") & "' AS `descr_centrocusto`, `beneficiado`, `endereco`, `descricao`, `numero_circuito`, " & _
-                        "`chave`, `numero_ligacao`, `requisitante`, `recebedor`, '" & Replace(Replace(classPrincipal.GetConfig("empresa.Almoxarife", Nothing, "", "") & "", "\", "\\"), "'", "''") & "' AS `almoxarife`, `posto_transformador`," & _
+        sComando = "SELECT `id`, protocolo,sub_protocolo,sequencia_os,`data_requisicao`, `almox`, `natureza`, '" & EscaparTextoSQL(rs.Fields("sDescr").Value & "") & "' AS `setor`, `id_orcamento`, `ordem`, `subordem`," & _
+                        " `conta_deb`, '" & EscaparTextoSQL(rs.Fields("cDescr").Value & "") & "' AS `descr_centrocusto`, `beneficiado`, `endereco`, `descricao`, `numero_circuito`, " & _
+                        "`chave`, `numero_ligacao`, `requisitante`, `recebedor`, '" & EscaparTextoSQL(classPrincipal.GetConfig("empresa.Almoxarife", Nothing, "", "") & "") & "' AS `almoxarife`, `posto_transformador`," & _
                         "`ponto_orcamento` "
         sComando = sComando & "FROM " & classPrincipal.strBD_Almox & ".`saida` "
         sComando = sComando & "WHERE `id` = " & id & " "
